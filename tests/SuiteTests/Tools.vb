@@ -1,0 +1,56 @@
+''' <summary>
+''' Finds the built programs and runs them under Mono as their own processes.
+''' </summary>
+Public Module Tools
+
+    Public ReadOnly Property RepoRoot As String
+        Get
+            Dim d As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            While Not File.Exists(Path.Combine(d.FullName, "Directory.Build.props"))
+                d = d.Parent
+            End While
+            Return d.FullName
+        End Get
+    End Property
+
+    ''' <summary>The build output folder of one part, e.g. "001_serialinst".</summary>
+    Public Function BuiltDir(part As String) As String
+        Return Path.Combine(RepoRoot, part, "src", "bin", "Debug")
+    End Function
+
+    ''' <summary>A fresh folder holding a copy of a part's build output.</summary>
+    Public Function CopyOfBuild(part As String) As String
+        Dim dest As String = Path.Combine(Path.GetTempPath(), "suitetest-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dest)
+        For Each f As String In Directory.GetFiles(BuiltDir(part))
+            File.Copy(f, Path.Combine(dest, Path.GetFileName(f)))
+        Next
+        Return dest
+    End Function
+
+    Public Function StartMono(exe As String, args As String, workDir As String, env As IDictionary(Of String, String)) As Process
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
+        psi.UseShellExecute = False
+        psi.RedirectStandardInput = True
+        psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
+        psi.WorkingDirectory = workDir
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        If env IsNot Nothing Then
+            For Each kv In env
+                psi.EnvironmentVariables(kv.Key) = kv.Value
+            Next
+        End If
+        Return Process.Start(psi)
+    End Function
+
+    ''' <summary>Runs a program to its end and returns what it printed.</summary>
+    Public Function RunMono(exe As String, args As String, env As IDictionary(Of String, String)) As String
+        Dim p As Process = StartMono(exe, args, Path.GetDirectoryName(exe), env)
+        Dim errTask = p.StandardError.ReadToEndAsync()
+        Dim output As String = p.StandardOutput.ReadToEnd()
+        Assert.True(p.WaitForExit(60000), "the program did not end")
+        Return output & errTask.Result
+    End Function
+
+End Module
