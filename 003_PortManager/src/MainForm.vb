@@ -47,30 +47,6 @@ Partial Public Class MainForm
 	Private bundleOut As List(Of String)
 	Private myPortBdl As List(Of portSettings)
 	
-	Private Declare Function SSGetLastError Lib "serial_splitter.dll" () As long
-	
-	Private Declare Function ConnectToLocalService Lib "serial_splitter.dll" () As Boolean
-	Private Declare Function ConnectToRemoteService Lib "serial_splitter.dll" (ByRef host as object, ByRef login As Object, ByRef password As Object) As Boolean
-	Private Declare Function DisconnectFromService Lib "serial_splitter.dll" () As Boolean
-	Private Declare Function BundleGetMainPortForSide Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  ByRef PortName as Object) As Boolean
-
-	Private Declare Function GetPortsNamesByBundleAndSide Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  byref PortNames as Object) As Boolean 
-	Private Declare Function AddBundle Lib "serial_splitter.dll" (ByRef BundleName as Object) As Boolean
-	Private Declare Function DeleteBundle Lib "serial_splitter.dll" (ByRef BundleName as Object) As Boolean
-	Private Declare Function GetBundleState Lib "serial_splitter.dll" (ByRef BundleName as Object) As Boolean
-	Private Declare Function GetBundlesNames Lib "serial_splitter.dll" ( ByRef BundleNames as Object) As Boolean
-	Private Declare Function BundleAddPort Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  ByRef PortName as Object, ByVal portType As Object) As Boolean
-	Private Declare Function BundleDeletePort Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  ByRef PortName As Object) As Boolean
-	Private Declare Function BundleGetPortState Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  ByRef PortName as Object) As Boolean
-	Private Declare Function BundleSetMainPortForSide Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  ByRef PortName As Object) As Boolean
-	Private Declare Function BundleGetPortType Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  ByRef PortName as Object, byref typeOfPort As Object) As Boolean
-	Private Declare Function GetRealPortsList Lib "serial_splitter.dll" (ByRef PortNames As Object) As Boolean
-	Private Declare Function BundleSetRealPortParameters Lib "serial_splitter.dll" (ByRef BundleName As Object,  ByVal side as Integer ,  ByRef  PortName As Object, ByVal baudrate as Object, ByVal parity As Object, ByVal databits As Object, ByVal stopbits As Object, ByRef flow As Object) As Boolean
-	Private Declare Function BundleSetDynamicParametersForRealPort Lib "serial_splitter.dll" (ByRef BundleName As Object, ByVal side as Integer, ByRef PortName As Object) As Boolean
-	Private Declare Function SharedPortSetPermissionsForApp Lib "serial_splitter.dll" (ByRef BundleName As Object,  ByVal side as Integer ,  ByRef  PortName as Object,  ByRef AppPath as Object, ByVal Premission as Object) As Boolean
-	Private Declare Function SharedSetDefaultPermissions Lib "serial_splitter.dll" (ByRef BundleName as Object,  ByVal side as Integer ,  ByRef  AppPath as Object) As Boolean
-	Private Declare Function SharedDelAllPermissions Lib "serial_splitter.dll" (ByRef BundleName As Object, ByVal side As Integer, ByRef PortName As Object) As Boolean
-
 	
 	Public Sub New()
 		Me.InitializeComponent()

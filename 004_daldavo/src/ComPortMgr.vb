@@ -17,10 +17,6 @@ Public Class ComPortMgr
 	Public Event portMethodResult(ByVal res As String)
 	Public Event portDataEvent(ByVal data() As Byte)
 
-	<DllImport("serial_splitter.dll", CharSet:=CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> Private Shared Function GetBundlesNames(ByRef BundleNames As Object) As Boolean
-	End Function
-	<DllImport("serial_splitter.dll", CharSet:=CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> Private Shared Function GetPortsNamesByBundleAndSide(ByRef BundleName As Object, side As Integer, ByRef PortNames As Object) As Boolean
-	End Function
 	Public Enum portSide
 		portInput = 0
 		portOutput = 1

@@ -10,12 +10,6 @@ Imports System.Text
 Module Program
 
     ''' <summary>
-    ''' ConnectToLocalService sets serConn.ready at startup, and DisconnectFromService is called at
-    ''' shutdown.
-    ''' </summary>
-    Private Declare Function ConnectToLocalService Lib "serial_splitter.dll" () As Boolean
-    Private Declare Function DisconnectFromService Lib "serial_splitter.dll" () As Boolean
-    ''' <summary>
     ''' This is compared with the router file's Content-Length. Any other length, including -1 for
     ''' an unknown length, counts as outdated.
     ''' </summary>
