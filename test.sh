@@ -4,7 +4,7 @@
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-dotnet build suite.slnx -nologo -v q || exit 1
+dotnet build suite.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 runner=$(find "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net452" -name xunit.console.exe | head -n 1)
 passed=0; failed=0; status=0
 for dll in tests/*/bin/Debug/*Tests.dll; do
