@@ -600,7 +600,7 @@ Public Class LocalServer
         Dim sb As StringBuilder
         Dim retStr As String
         Dim i As Integer
-        Dim md As New Security.Cryptography.MD5CryptoServiceProvider
+        Dim md As New System.Security.Cryptography.MD5CryptoServiceProvider
 
         arrByte = Encoding.ASCII.GetBytes(encodeThis)
         arrHash = md.ComputeHash(arrByte)

@@ -43,6 +43,16 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://service.example/depoServiceAPI/APIServiceDepo.php")> _
+        Public ReadOnly Property daldavo_depoServiceAPI_APIServiceDepo() As String
+            Get
+                Return CType(Me("daldavo_depoServiceAPI_APIServiceDepo"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
