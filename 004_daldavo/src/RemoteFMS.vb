@@ -183,7 +183,7 @@ Public Class RemoteFMS
             cli = "<Client></Client>"
         End If
         If cli.Length > 0 Then
-            Return "RemoteClientDetails-<?xml version=""1.0""?>" & cli
+            Return "<?xml version=""1.0""?>" & cli
         End If
 
         Dim fndindx As Int32 = allUsersList.FindIndex( _

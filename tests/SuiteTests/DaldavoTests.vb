@@ -41,7 +41,13 @@ Public Class DaldavoTests
                 Using flash As New Viewer(address, "<policy-file-request/>")
                     Assert.Equal(File.ReadAllText(Path.Combine(d.Folder, "socketpolicy.xml")), flash.Text("</cross-domain-policy>"))
                 End Using
+                ' The refused and the policy viewers are dropped within a moment.
                 Dim users As String = d.Ask("ListLocalUsers")
+                Dim until As DateTime = DateTime.Now.AddSeconds(5)
+                While Regex.Matches(users, "<Client>").Count <> 1 AndAlso DateTime.Now < until
+                    Threading.Thread.Sleep(200)
+                    users = d.Ask("ListLocalUsers")
+                End While
                 Assert.Equal(1, Regex.Matches(users, "<Client>").Count)
                 Assert.Contains("<ClientId>" & id & "</ClientId><ip>" & address & "</ip>", users)
             End Using

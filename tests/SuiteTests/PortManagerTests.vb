@@ -38,13 +38,14 @@ Public Class PortManagerTests
         form.Show()
         Dim setup As DriverInit = Nothing
         WaitFor(Function()
-                    setup = Application.OpenForms.OfType(Of DriverInit)().FirstOrDefault()
+                    setup = Application.OpenForms.OfType(Of DriverInit)().FirstOrDefault(Function(f) f.Visible)
                     Return setup IsNot Nothing AndAlso setup.Controls("btn_proceed").Enabled
                 End Function, "the setup dialog to finish")
         Dim steps As String = setup.Controls("txt_status").Text
         Assert.Contains("Installing virtual port drivers...", steps)
         Assert.Contains("Complete.", steps)
         setup.Invoke(Sub() setup.Btn_proceedClick(Nothing, EventArgs.Empty))
+        WaitFor(Function() Not setup.Visible, "the setup dialog to close")
         WaitFor(Function() Ctl(Of Button)("btn_commit").Enabled OrElse Ctl(Of Button)("btn_reset").Enabled, "the main window to load")
     End Sub
 
