@@ -507,16 +507,16 @@ Module Program
     End Sub
 
     ''' <summary>
-    ''' The router is expected at 10.10.10.1. matchSwf returns 0 when unreachable, 1 when the length
-    ''' matches and 3 when it differs.
+    ''' The router is the routerHost setting, 10.10.10.1 by default. matchSwf returns 0 when
+    ''' unreachable, 1 when the length matches and 3 when it differs.
     ''' </summary>
     Private Sub checkLocalSwf()
 
         Dim rtrPrefix, swfTrailer, swfId, credId As String
         rtrPrefix = "10.10.10."
         swfTrailer = "user/localNetClient.swf"
-        swfId = "http://" & rtrPrefix & "1/" & swfTrailer
-        credId = "http://" & rtrPrefix & "1/user/rtlicense.txt"
+        swfId = "http://" & My.Settings.routerHost & "/" & swfTrailer
+        credId = "http://" & My.Settings.routerHost & "/user/rtlicense.txt"
 
         If localSrv.serverIP.IndexOf(rtrPrefix) < 0 Then
             classEventHandler("CheckSwf-Router not detected. Unable to update.")
@@ -562,6 +562,7 @@ Module Program
                     ret += 2
                 End If
             End If
+            webResp.Close()
         Catch ex As Exception
             ret = 0
         End Try
@@ -582,6 +583,7 @@ Module Program
             Dim dataStream As Stream = dlResp.GetResponseStream
             Dim csvReader As StreamReader = New StreamReader(dataStream)
             resp = csvReader.ReadToEnd.Trim
+            dlResp.Close()
         Catch ex As Exception
 
         End Try

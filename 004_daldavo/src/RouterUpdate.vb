@@ -34,7 +34,7 @@ Public Class RouterUpdate
         Try
             Dim upload As New WebClient()
             upload.Headers(HttpRequestHeader.Authorization) = "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(adminCred))
-            upload.UploadData("http://10.10.10.1/user/localNetClient.swf", "PUT", File.ReadAllBytes(swfPath))
+            upload.UploadData("http://" & My.Settings.routerHost & "/user/localNetClient.swf", "PUT", File.ReadAllBytes(swfPath))
             RaiseEvent updateRouterStatus("CheckSwf-Router updated.")
         Catch ex As Exception
             RaiseEvent updateRouterStatus("CheckSwf-Router update failed. " & ex.Message)

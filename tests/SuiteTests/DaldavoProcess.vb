@@ -16,7 +16,7 @@ Public Class DaldavoProcess
     Public ReadOnly Errors As New StringBuilder()
     Private ReadOnly proc As Process
 
-    Public Sub New(Optional env As IDictionary(Of String, String) = Nothing, Optional prepare As Action(Of String) = Nothing)
+    Public Sub New(Optional env As IDictionary(Of String, String) = Nothing, Optional prepare As Action(Of String) = Nothing, Optional netns As String = Nothing)
         Folder = CopyOfBuild("004_daldavo")
         If prepare IsNot Nothing Then prepare(Folder)
         Dim fullEnv As New Dictionary(Of String, String) From {{"SERIAL_SPLITTER_STATE", Path.Combine(Folder, "splitter.txt")}}
@@ -25,7 +25,7 @@ Public Class DaldavoProcess
                 fullEnv(kv.Key) = kv.Value
             Next
         End If
-        proc = StartMono(Path.Combine(Folder, "daldavo.exe"), "", Folder, fullEnv)
+        proc = StartMono(Path.Combine(Folder, "daldavo.exe"), "", Folder, fullEnv, netns)
         AddHandler proc.ErrorDataReceived, Sub(s, e)
                                                SyncLock Errors
                                                    Errors.AppendLine(e.Data)

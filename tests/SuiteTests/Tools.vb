@@ -28,8 +28,10 @@ Public Module Tools
         Return dest
     End Function
 
-    Public Function StartMono(exe As String, args As String, workDir As String, env As IDictionary(Of String, String)) As Process
+    ''' <summary>Starts a program under Mono, inside a network namespace when one is named.</summary>
+    Public Function StartMono(exe As String, args As String, workDir As String, env As IDictionary(Of String, String), Optional netns As String = Nothing) As Process
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
+        If netns IsNot Nothing Then psi = New ProcessStartInfo("ip", "netns exec " & netns & " mono """ & exe & """ " & args)
         psi.UseShellExecute = False
         psi.RedirectStandardInput = True
         psi.RedirectStandardOutput = True
@@ -52,5 +54,16 @@ Public Module Tools
         Assert.True(p.WaitForExit(60000), "the program did not end")
         Return output & errTask.Result
     End Function
+
+    ''' <summary>Runs a command to its end; fails the test when it fails.</summary>
+    Public Sub RunCommand(file As String, args As String)
+        Dim psi As New ProcessStartInfo(file, args)
+        psi.UseShellExecute = False
+        psi.RedirectStandardError = True
+        Dim p As Process = Process.Start(psi)
+        Dim err As String = p.StandardError.ReadToEnd()
+        p.WaitForExit()
+        If p.ExitCode <> 0 Then Throw New Xunit.Sdk.XunitException(file & " " & args & ": " & err)
+    End Sub
 
 End Module

@@ -53,6 +53,15 @@ Namespace My
                 Return CType(Me("daldavo_depoServiceAPI_APIServiceDepo"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("10.10.10.1")> _
+        Public ReadOnly Property routerHost() As String
+            Get
+                Return CType(Me("routerHost"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
