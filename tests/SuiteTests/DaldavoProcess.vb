@@ -16,10 +16,28 @@ Public Class DaldavoProcess
     Public ReadOnly Errors As New StringBuilder()
     Private ReadOnly proc As Process
 
-    Public Sub New(Optional env As IDictionary(Of String, String) = Nothing, Optional prepare As Action(Of String) = Nothing, Optional netns As String = Nothing)
+    Private pty As Process
+
+    ''' <param name="serial">Gives daldavo a steno machine: a pseudo-terminal pair whose end COM22 is
+    ''' the input port of serialinst's bundle (COM23 the output), fed through Feed, and the
+    ''' modem-line preload library.</param>
+    Public Sub New(Optional env As IDictionary(Of String, String) = Nothing, Optional prepare As Action(Of String) = Nothing,
+                   Optional netns As String = Nothing, Optional serial As Boolean = False)
         Folder = CopyOfBuild("004_daldavo")
         If prepare IsNot Nothing Then prepare(Folder)
         Dim fullEnv As New Dictionary(Of String, String) From {{"SERIAL_SPLITTER_STATE", Path.Combine(Folder, "splitter.txt")}}
+        If serial Then
+            File.WriteAllText(Path.Combine(Folder, "splitter.txt"), "bundle LiveCloud COM Ports" & vbLf & "port 0 2 COM22" & vbLf & "port 1 2 COM23" & vbLf)
+            Dim psi As New ProcessStartInfo("socat", "pty,link=COM22,raw,echo=0 pty,link=feed,raw,echo=0")
+            psi.UseShellExecute = False
+            psi.WorkingDirectory = Folder
+            pty = Process.Start(psi)
+            Dim until As DateTime = DateTime.Now.AddSeconds(10)
+            While Not (File.Exists(Feed) AndAlso File.Exists(Path.Combine(Folder, "COM22"))) AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(50)
+            End While
+            fullEnv("LD_PRELOAD") = Path.Combine(Folder, "libptyioctl.so")
+        End If
         If env IsNot Nothing Then
             For Each kv In env
                 fullEnv(kv.Key) = kv.Value
@@ -50,6 +68,13 @@ Public Class DaldavoProcess
         reader.IsBackground = True
         reader.Start()
     End Sub
+
+    ''' <summary>The far end of the steno machine's port: what is written here arrives at COM22.</summary>
+    Public ReadOnly Property Feed As String
+        Get
+            Return Path.Combine(Folder, "feed")
+        End Get
+    End Property
 
     Public Sub Send(command As String)
         proc.StandardInput.WriteLine(command)
@@ -92,6 +117,7 @@ Public Class DaldavoProcess
             End If
         Catch ex As Exception
         End Try
+        If pty IsNot Nothing AndAlso Not pty.HasExited Then pty.Kill()
     End Sub
 
 End Class

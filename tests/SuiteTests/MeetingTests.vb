@@ -21,7 +21,7 @@ Public Class MeetingTests
         servers.Add(StartServer(Path.Combine(stubs, "meetingserver", "meeting_server.py"), "--port " & mediaPort & " --data " & dataDir))
         servers.Add(StartServer(Path.Combine(stubs, "meetingservice", "meeting_service.py"), "--port " & servicePort & " --meetings " &
                                 Path.Combine(stubs, "meetingservice", "meetings.txt") & " --media 127.0.0.1:" & mediaPort))
-        d = New DaldavoProcess(prepare:=Sub(folder)
+        d = New DaldavoProcess(serial:=True, prepare:=Sub(folder)
                                             Dim config As String = Path.Combine(folder, "daldavo.exe.config")
                                             File.WriteAllText(config, File.ReadAllText(config).Replace(
                                                 "https://service.example/depoServiceAPI/APIServiceDepo.php", "http://127.0.0.1:" & servicePort & "/APIServiceDepo"))
@@ -94,6 +94,16 @@ Public Class MeetingTests
         Connect()
         d.Ask("SendKeyboardData-after")
         WaitForTranscript("before" & vbCrLf & "after" & vbCrLf)
+    End Sub
+
+    <Fact>
+    Public Sub BytesFromTheSerialPortAreRelayedToTheMeeting()
+        Connect()
+        d.Ask("StartPort-COM22")
+        Using feed As New FileStream(d.Feed, FileMode.Open, FileAccess.Write)
+            feed.Write(Encoding.ASCII.GetBytes("steno"), 0, 5)
+        End Using
+        WaitForTranscript("steno")
     End Sub
 
     <Fact>
