@@ -109,6 +109,7 @@ Public Class MeetingTests
     <Fact>
     Public Sub GuestsAreReportedListedAndRemembered()
         Assert.Equal("ListRemoteUsers-0#", d.Ask("ListRemoteUsers"))
+        Assert.Equal("RemoteClientDetails-<?xml version=""1.0""?><Client></Client>#", d.Ask("RemoteClientDetails-annkey"))
         Connect()
         Using guest As TcpClient = JoinAsGuest("Ann", "annkey")
             d.Expect("SetStatistic-Remote User Connections,1#")
