@@ -24,6 +24,10 @@ Public Module SplitterService
         Public Ports As New List(Of PortEntry)
         Public Main As String() = {Nothing, Nothing}
 
+        Public Function Names(side As Integer) As IEnumerable(Of String)
+            Return Ports.Where(Function(p) p.Side = side).Select(Function(p) p.Name)
+        End Function
+
         Public Function Find(side As Integer, name As Object) As PortEntry
             Return Ports.FirstOrDefault(Function(p) p.Side = side AndAlso p.Name = CStr(name))
         End Function
@@ -107,7 +111,7 @@ Public Module SplitterService
     Public Function GetPortsNamesByBundleAndSide(ByRef BundleName As Object, ByVal side As Integer, ByRef PortNames As Object) As Boolean
         Dim b As Bundle = Load().Find(BundleName)
         If b Is Nothing Then Return False
-        PortNames = b.Ports.Where(Function(p) p.Side = side).Select(Function(p) p.Name).ToArray()
+        PortNames = b.Names(side).ToArray()
         Return True
     End Function
 
@@ -150,7 +154,7 @@ Public Module SplitterService
     Public Function BundleGetMainPortForSide(ByRef BundleName As Object, ByVal side As Integer, ByRef PortName As Object) As Boolean
         Dim b As Bundle = Load().Find(BundleName)
         If b Is Nothing Then Return False
-        Dim main As String = If(b.Main(side), b.Ports.Where(Function(p) p.Side = side).Select(Function(p) p.Name).FirstOrDefault())
+        Dim main As String = If(b.Main(side), b.Names(side).FirstOrDefault())
         If main Is Nothing Then Return False
         PortName = main
         Return True

@@ -76,6 +76,14 @@ Public Class DaldavoProcess
         End Get
     End Property
 
+    ''' <summary>Writes to the steno machine's end of the port, as if typed on the machine.</summary>
+    Public Sub WriteToMachine(text As String)
+        Using port As New FileStream(Feed, FileMode.Open, FileAccess.Write)
+            Dim data As Byte() = Encoding.ASCII.GetBytes(text)
+            port.Write(data, 0, data.Length)
+        End Using
+    End Sub
+
     Public Sub Send(command As String)
         proc.StandardInput.WriteLine(command)
         proc.StandardInput.Flush()

@@ -17,10 +17,9 @@ Public Class MeetingTests
 
     Public Sub New()
         Directory.CreateDirectory(dataDir)
-        Dim stubs As String = Path.Combine(RepoRoot, "stubs")
-        servers.Add(StartServer(Path.Combine(stubs, "meetingserver", "meeting_server.py"), "--port " & mediaPort & " --data " & dataDir))
-        servers.Add(StartServer(Path.Combine(stubs, "meetingservice", "meeting_service.py"), "--port " & servicePort & " --meetings " &
-                                Path.Combine(stubs, "meetingservice", "meetings.txt") & " --media 127.0.0.1:" & mediaPort))
+        servers.Add(StartStandIn(Path.Combine("meetingserver", "meeting_server.py"), "--port " & mediaPort & " --data " & dataDir))
+        servers.Add(StartStandIn(Path.Combine("meetingservice", "meeting_service.py"), "--port " & servicePort & " --meetings " &
+                                 Path.Combine(RepoRoot, "stubs", "meetingservice", "meetings.txt") & " --media 127.0.0.1:" & mediaPort))
         d = New DaldavoProcess(serial:=True, prepare:=Sub(folder)
                                             Dim config As String = Path.Combine(folder, "daldavo.exe.config")
                                             File.WriteAllText(config, File.ReadAllText(config).Replace(
@@ -41,15 +40,6 @@ Public Class MeetingTests
         Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Return port
-    End Function
-
-    Private Shared Function StartServer(script As String, args As String) As Process
-        Dim psi As New ProcessStartInfo("python3", """" & script & """ " & args)
-        psi.UseShellExecute = False
-        psi.RedirectStandardOutput = True
-        Dim p As Process = Process.Start(psi)
-        p.StandardOutput.ReadLine()  ' it says when it listens
-        Return p
     End Function
 
     Private Function Transcript() As String
@@ -100,9 +90,7 @@ Public Class MeetingTests
     Public Sub BytesFromTheSerialPortAreRelayedToTheMeeting()
         Connect()
         d.Ask("StartPort-COM22")
-        Using feed As New FileStream(d.Feed, FileMode.Open, FileAccess.Write)
-            feed.Write(Encoding.ASCII.GetBytes("steno"), 0, 5)
-        End Using
+        d.WriteToMachine("steno")
         WaitForTranscript("steno")
     End Sub
 

@@ -4,13 +4,6 @@
 ''' </summary>
 Public Class SerialTests
 
-    Private Shared Sub WriteToMachine(d As DaldavoProcess, text As String)
-        Using feed As New FileStream(d.Feed, FileMode.Open, FileAccess.Write)
-            Dim data As Byte() = System.Text.Encoding.ASCII.GetBytes(text)
-            feed.Write(data, 0, data.Length)
-        End Using
-    End Sub
-
     <Fact>
     Public Sub ThePortListsComeFromTheBundle()
         Using d As New DaldavoProcess(serial:=True)
@@ -38,7 +31,7 @@ Public Class SerialTests
         Using d As New DaldavoProcess(serial:=True)
             folder = d.Folder
             Assert.Equal("StartPort-Success. Bound to COM22#", d.Ask("StartPort-COM22"))
-            WriteToMachine(d, "Q. Where were you?" & vbLf)
+            d.WriteToMachine("Q. Where were you?" & vbLf)
             d.Expect("SetStatistic-Bytes In,19#")
             Assert.Equal("PortClosed#", d.Ask("StopPort", "PortClosed"))
         End Using

@@ -55,6 +55,21 @@ Public Module Tools
         Return output & errTask.Result
     End Function
 
+    ''' <summary>
+    ''' Starts a Python stand-in from stubs/ (inside a network namespace when one is named) and
+    ''' waits for its first line, which says that it listens.
+    ''' </summary>
+    Public Function StartStandIn(script As String, args As String, Optional netns As String = Nothing) As Process
+        Dim command As String = """" & Path.Combine(RepoRoot, "stubs", script) & """ " & args
+        Dim psi As New ProcessStartInfo("python3", command)
+        If netns IsNot Nothing Then psi = New ProcessStartInfo("ip", "netns exec " & netns & " python3 " & command)
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        Dim p As Process = Process.Start(psi)
+        p.StandardOutput.ReadLine()
+        Return p
+    End Function
+
     ''' <summary>Runs a command to its end; fails the test when it fails.</summary>
     Public Sub RunCommand(file As String, args As String)
         Dim psi As New ProcessStartInfo(file, args)

@@ -61,12 +61,7 @@ Public Class WifiRouterTests
             ns.NameThisHost(address)
             Dim router As Process = Nothing
             If routerFiles IsNot Nothing Then
-                Dim psi As New ProcessStartInfo("ip", "netns exec " & ns.Name & " python3 """ & Path.Combine(RepoRoot, "stubs", "router", "router.py") &
-                                                """ --port 8080 --root " & routerFiles)
-                psi.UseShellExecute = False
-                psi.RedirectStandardOutput = True
-                router = Process.Start(psi)
-                router.StandardOutput.ReadLine()
+                router = StartStandIn(Path.Combine("router", "router.py"), "--port 8080 --root " & routerFiles, ns.Name)
             End If
             Try
                 Using d As New DaldavoProcess(netns:=ns.Name, prepare:=Sub(folder)
