@@ -220,7 +220,7 @@ Public Class LocalServer
             If serverSocket IsNot Nothing Then
                 If clientList.Count > 0 Then
                     Dim clientItem As ClientHandle
-                    For Each clientItem In clientList
+                    For Each clientItem In clientList.ToArray()
                         clientItem.stopClient()
                         If clientItem.isAuth Then usageRpt.storeClientXml(clientItem.cid, clientItem.dumpData)
                     Next
@@ -256,7 +256,7 @@ Public Class LocalServer
         Do While running
             dumpList = New List(Of ClientHandle)
             If clientList.Count > 0 Then
-                For Each clientItem In clientList
+                For Each clientItem In clientList.ToArray()
                     Try
                         If clientItem.connected = False Then
                             dumpList.Add(clientItem)
@@ -305,7 +305,7 @@ Public Class LocalServer
         retStuff = New StringBuilder
         retStuff.Append("<?xml version=""1.0""?>" & ControlChars.CrLf & "<Clients>" & ControlChars.CrLf)
 
-        For Each clientItem In clientList
+        For Each clientItem In clientList.ToArray()
             liveSimple = clientItem.liveClientSimple
             retStuff.Append(liveSimple)
         Next
@@ -320,7 +320,7 @@ Public Class LocalServer
     Private Sub histLoader()
         Dim clientItem As ClientHandle
 
-        For Each clientItem In clientList
+        For Each clientItem In clientList.ToArray()
             Try
                 If clientItem.connected And clientItem.hasLatest = False Then
                     clientItem.loadHistory(hstBuf.ToArray())
@@ -340,7 +340,7 @@ Public Class LocalServer
         Dim data As Byte() = bitFiddler_enc(stuff)
         Dim clientItem As ClientHandle
 
-        For Each clientItem In clientList
+        For Each clientItem In clientList.ToArray()
             Try
                 If clientItem.connected And clientItem.hasLatest Then
                     clientItem.receiveData(data)
@@ -365,7 +365,7 @@ Public Class LocalServer
 
         hstBuf.Clear()
         initStenoID()
-        For Each clientItem In clientList
+        For Each clientItem In clientList.ToArray()
             If clientItem.connected Then
                 clientItem.receiveData(data)
                 clientItem.resetSteno()
