@@ -41,7 +41,10 @@ Public Class DaldavoTests
                 Using flash As New Viewer(address, "<policy-file-request/>")
                     Assert.Equal(File.ReadAllText(Path.Combine(d.Folder, "socketpolicy.xml")), flash.Text("</cross-domain-policy>"))
                 End Using
-                ' The refused and the policy viewers are dropped within a moment.
+                ' The refused and the policy viewers are dropped within a moment; ask after the monitor
+                ' has counted again, since listing while it removes them races on the client list.
+                d.Expect("SetStatistic-Local User Connections,1#")
+                Threading.Thread.Sleep(300)
                 Dim users As String = d.Ask("ListLocalUsers")
                 Dim until As DateTime = DateTime.Now.AddSeconds(5)
                 While Regex.Matches(users, "<Client>").Count <> 1 AndAlso DateTime.Now < until
