@@ -7,7 +7,7 @@ Imports System.Web.Script.Serialization
 
 ' STAND-IN for the FluorineFx library, holding only the members that daldavo's RemoteFMS and
 ' LiveDepoClient use. Instead of RTMP it speaks the plain line protocol of
-' shared/meeting-protocol.md with the meeting server stand-in (stubs/meetingserver).
+' stubs/meetingserver/protocol.md with the meeting server stand-in (stubs/meetingserver).
 
 Namespace FluorineFx
 

@@ -1,7 +1,7 @@
 #!/usr/bin/env python3
 """STAND-IN for the maker's meeting media server, which can't be had here.
 
-Speaks the plain protocol of shared/meeting-protocol.md with the FluorineFx stand-in: one JSON
+Speaks the plain protocol of stubs/meetingserver/protocol.md with the FluorineFx stand-in: one JSON
 object a line over TCP. Keeps, per meeting (the last segment of the connect URI), who is connected
 and who has been, and the transcript bytes the host sends, which it writes to
 DATA/<meeting>.transcript. The host is the client whose connect argument has Permissions.Host;
