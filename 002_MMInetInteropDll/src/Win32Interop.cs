@@ -401,6 +401,14 @@ namespace MMInetInteropDll
 			[System.Runtime.InteropServices.In] System.IntPtr pMemory);
 
 		//
+		// This method closes the session handle that WlanOpenHandle opened.
+		//
+		[System.Runtime.InteropServices.DllImport("Wlanapi")]
+		private static extern int WlanCloseHandle(
+			[System.Runtime.InteropServices.In] System.IntPtr hClientHandle,
+			System.IntPtr pReserved);
+
+		//
 		// The GetAdaptersInfo function retrieves adapter information for the local computer. 
 		// This information includes the list of IPv4 addresses on the local computer. Note that IP address 0.0.0.0 is valid for an adapter.
 		//
@@ -429,7 +437,7 @@ namespace MMInetInteropDll
 
 
 		/// <summary>
-		/// Fills ipfRow with every IPv4 route row and returns the last GetIpForwardTable result,
+		/// Fills ipfRow with every IPv4 route row whose destination is 0.0.0.0 and returns the last GetIpForwardTable result,
 		/// where 0 means ipfRow was replaced. If the first call does not report 122, ipfRow is left
 		/// as the caller passed it. Callers pass an empty array, so they then see length 0.
 		/// </summary>
@@ -462,10 +470,13 @@ namespace MMInetInteropDll
 				lreturn = GetIpForwardTable(ptr, ref dwSize, bOrder); 
 				// The rows are copied into a managed array here, so the native buffer can be freed
 				// right after.
-				IPForwardTable retorTable = ReadIPForwardTable(ptr);
+				if(lreturn == ERROR_SUCCESS)
+				{
+					IPForwardTable retorTable = ReadIPForwardTable(ptr);
 
-				// array of forward table rows (route table entries).
-				ipfRow = retorTable.Table;
+					// array of default route rows (route table entries with dest 0).
+					ipfRow = Array.FindAll(retorTable.Table, r => r.dwForwardDest == 0);
+				}
 				// This is safe only because ReadIPForwardTable has already copied every row out of
 				// the buffer.
 				Marshal.FreeHGlobal(ptr); 
@@ -531,9 +542,7 @@ namespace MMInetInteropDll
 				// Retrieve interface list.
 				lreturn = WlanEnumInterfaces(ClientHandle, IntPtr.Zero, ref pInterfaceList);
 
-				// Map it to a strongly typed structure.
-				WLAN_INTERFACE_INFO_LIST ilist = new WLAN_INTERFACE_INFO_LIST(pInterfaceList);
-				// The list is mapped before the result is checked. The free below runs whenever a
+				// The list is mapped only once the result is checked. The free below runs whenever a
 				// list pointer came back.
 				if(lreturn !=0)
 				{
@@ -542,6 +551,8 @@ namespace MMInetInteropDll
 				} 
 				else
 				{
+					// Map it to a strongly typed structure.
+					WLAN_INTERFACE_INFO_LIST ilist = new WLAN_INTERFACE_INFO_LIST(pInterfaceList);
 					WLAN_INTERFACE_INFO info;
 					for (int i = 0; i < ilist.dwNumberOfItems; i++) 
 					{
@@ -574,6 +585,10 @@ namespace MMInetInteropDll
 				// and not the Marshal heap.
 				WlanFreeMemory(pInterfaceList);
 				pInterfaceList = System.IntPtr.Zero; 
+			}
+			if (ClientHandle != System.IntPtr.Zero) 
+			{
+				WlanCloseHandle(ClientHandle, IntPtr.Zero);
 			}
 
 			return lError;
@@ -610,6 +625,7 @@ namespace MMInetInteropDll
 				if(lRetval!=0)
 				{
 					Console.WriteLine("MMInetInteropDll::getWirelessEthernetInfo :-Unable to allocate memory for adapter information.");
+					Marshal.FreeHGlobal(adapterInfo);
 					return lRetval;
 				}
 			}
@@ -788,6 +804,7 @@ namespace MMInetInteropDll
 						if(0!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setWireLessInternet :- Unable to change route metric for ethernet card (SetIpForwardEntry failed)\n.");
+							Marshal.FreeHGlobal(IpfrowPtrEth);
 							return lresult;
 						} 
 
@@ -806,6 +823,8 @@ namespace MMInetInteropDll
 						if(0!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setWireLessInternet :- Unable to change route metric for wireless card\n.");
+							Marshal.FreeHGlobal(IpfrowPtrWLAN);
+							Marshal.FreeHGlobal(IpfrowPtrEth);
 							return lresult;
 						} 
 
@@ -832,8 +851,7 @@ namespace MMInetInteropDll
 		{
 			int lresult=0;
 			IPFORWARDROW[] IPv4Rows = new IPFORWARDROW[0];
-			// When the table read fails, lresult stays 0, so this method then reports success.
-			if(getDestZeroRowforIpv4(ref IPv4Rows)== 0)
+			if((lresult = getDestZeroRowforIpv4(ref IPv4Rows))== 0)
 			{
 				// This implies there is no route entry with 0.xxx.xxx.xxx
 				if(IPv4Rows.Length<=0)
@@ -850,7 +868,7 @@ namespace MMInetInteropDll
 				IPFORWARDROW EthernetCard = new IPFORWARDROW();
 				IPFORWARDROW WireLessCard = new IPFORWARDROW();
 				// This method does the matching of route table entries with LAN and WLAN adapters
-				if(getWirelessEthernetInfo(ref IPv4Rows,ref EthernetCard,ref WireLessCard)==0)
+				if((lresult = getWirelessEthernetInfo(ref IPv4Rows,ref EthernetCard,ref WireLessCard))==0)
 				{
 					// Same rule as the wireless path: both metrics become 50 if either is below
 					// 50.
@@ -904,6 +922,7 @@ namespace MMInetInteropDll
 						if(0!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setEthernetInternet :- Unable to change route metric for ethernet card\n.");
+							Marshal.FreeHGlobal(IpfrowPtrEth);
 							return lresult;
 						} 
 
@@ -922,6 +941,8 @@ namespace MMInetInteropDll
 						if(0!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setEthernetInternet :- Unable to change route metric for wireless card\n.");
+							Marshal.FreeHGlobal(IpfrowPtrWLAN);
+							Marshal.FreeHGlobal(IpfrowPtrEth);
 							return lresult;
 						}
 

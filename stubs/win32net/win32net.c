@@ -1,8 +1,8 @@
 /*
  * STAND-IN for the Windows IP Helper (iphlpapi), WLAN (Wlanapi) and ole32 functions that
  * MMInetInteropDll's Win32Interop calls: GetIpForwardTable, SetIpForwardEntry, GetAdaptersInfo,
- * WlanOpenHandle, WlanEnumInterfaces, WlanFreeMemory and StringFromGUID2. Mono loads it through
- * the dllmap in MMInetInteropDll.dll.config.
+ * WlanOpenHandle, WlanEnumInterfaces, WlanFreeMemory, WlanCloseHandle and StringFromGUID2. Mono
+ * loads it through the dllmap in MMInetInteropDll.dll.config.
  *
  * The machine's routes, adapters and WLAN interfaces come from a plain text file named by the
  * environment variable WIN32NET_STATE, one per line ('#' starts a comment):
@@ -212,6 +212,12 @@ int WlanEnumInterfaces(void *handle, void *reserved, void **list)
 void WlanFreeMemory(void *memory)
 {
     free(memory);
+}
+
+int WlanCloseHandle(void *handle, void *reserved)
+{
+    (void)handle; (void)reserved;
+    return ERROR_SUCCESS;
 }
 
 int StringFromGUID2(const GUID *g, uint16_t *out, int32_t max)

@@ -17,6 +17,7 @@ public class MMInetInternetTests
         File.WriteAllText(statePath,
             "route 0.0.0.0 0.0.0.0 192.168.1.1 2 " + ethernetMetric + "\n" +
             "route 192.168.1.0 255.255.255.0 0.0.0.0 2 5\n" +
+            "route 10.0.0.0 255.0.0.0 0.0.0.0 3 5\n" +
             "route 0.0.0.0 0.0.0.0 10.0.0.1 3 " + wirelessMetric + "\n" +
             "adapter 2 6 eth0 Wired Ethernet\n" +
             "adapter " + wirelessAdapter + "\n" +
@@ -84,5 +85,15 @@ public class MMInetInternetTests
         Assert.Equal(31, net.SetWireLessInternet());
         Assert.Equal(31, net.SetEthernetInternet());
         Assert.Equal("route 0.0.0.0 0.0.0.0 192.168.1.1 2 20\nadapter 2 6 eth0 Wired Ethernet\n", Routes());
+    }
+
+    [Fact]
+    public void SetEthernetInternetReportsAFailedTableOrAdapterRead()
+    {
+        Environment.SetEnvironmentVariable("WIN32NET_STATE", statePath + ".missing");
+        Assert.Equal(2, new MMInetInternet().SetEthernetInternet());
+        File.WriteAllText(statePath, "route 0.0.0.0 0.0.0.0 192.168.1.1 2 20\nroute 0.0.0.0 0.0.0.0 10.0.0.1 3 20\n");
+        Environment.SetEnvironmentVariable("WIN32NET_STATE", statePath);
+        Assert.Equal(232, new MMInetInternet().SetEthernetInternet());
     }
 }
