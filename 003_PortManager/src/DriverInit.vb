@@ -18,9 +18,15 @@ Public Partial Class DriverInit
 	
 	
 	
+	' The status box and the button belong to the form's thread, so the setup thread writes to them
+	' through Invoke.
+	Private Sub showStatus(msg As String)
+		Me.Invoke(Sub() txt_status.AppendText(msg))
+	End Sub
+	
 	Private Sub doMagic()
 		Thread.Sleep(100)
-		txt_status.AppendText("Preparing for first time use..." & vbNewLine)
+		showStatus("Preparing for first time use..." & vbNewLine)
 
 		Dim file1 As String = My.Application.Info.DirectoryPath & "\vspdxp_install.exe"
 		Dim file2 As String = My.Application.Info.DirectoryPath & "\ss_install.exe"
@@ -37,8 +43,9 @@ Public Partial Class DriverInit
 		
 		' Nothing runs unless all three files exist.
 		If cnt <> 3 Then
-			txt_status.AppendText("Cannot find installation files. Unable to initialize.")
-			btn_proceed.Enabled = True
+			showStatus("Cannot find installation files. Unable to initialize.")
+			Me.Invoke(Sub() btn_proceed.Enabled = True)
+			proc.Dispose()
 			Return
 		End If
 		
@@ -46,36 +53,37 @@ Public Partial Class DriverInit
 			' One Process object is reused, and each step waits for the previous one to exit, so
 			' the drivers install before the splitter is registered, installed and enabled.
 			proc.StartInfo.FileName = file1
-			txt_status.AppendText("Installing virtual port drivers..." & vbNewLine)
+			showStatus("Installing virtual port drivers..." & vbNewLine)
 			proc.Start()
 			proc.WaitForExit()
 			
 			proc.StartInfo.FileName = file2
-			txt_status.AppendText("Installing serial sharing drivers..." & vbNewLine)
+			showStatus("Installing serial sharing drivers..." & vbNewLine)
 			proc.Start()
 			proc.WaitForExit()
 			
 			proc.StartInfo.FileName = file3
 			proc.StartInfo.Arguments = "REG " & CHR(34) & "YOUR-LICENSE-KEY" & CHR(34)
-			txt_status.AppendText("Registering..." & vbNewLine)
+			showStatus("Registering..." & vbNewLine)
 			proc.Start
 			proc.WaitForExit()
 			proc.StartInfo.Arguments = "install"
-			txt_status.AppendText("Installing splitter..." & vbNewLine)
+			showStatus("Installing splitter..." & vbNewLine)
 			proc.Start
 			proc.WaitForExit()
 			proc.StartInfo.Arguments = "enable"
-			txt_status.AppendText("Starting splitter service..." & vbNewLine)
+			showStatus("Starting splitter service..." & vbNewLine)
 			proc.Start
 			proc.WaitForExit
 			
-			txt_status.AppendText("Complete." & vbNewLine)
+			showStatus("Complete." & vbNewLine)
 		Catch ex As Exception 
-			txt_status.AppendText(ex.Message)
+			showStatus(ex.Message)
 		End Try
 		' Reached after success or an exception. With no control box, this button is the user's
 		' way to close the window.
-		btn_proceed.Enabled = True
+		proc.Dispose()
+		Me.Invoke(Sub() btn_proceed.Enabled = True)
 	End Sub
 	
 	

@@ -68,10 +68,12 @@ Partial Public Class MainForm
 		Dim bException As Boolean = False
 		Dim realResult As Integer
 		try
-			dim startService as New System.ServiceProcess.ServiceController ("splitter_share_service")
-			if startService.Status = ServiceProcess.ServiceControllerStatus.Stopped then
-				startService.start()
-			end if
+			Using startService as New System.ServiceProcess.ServiceController ("splitter_share_service")
+				if startService.Status = ServiceProcess.ServiceControllerStatus.Stopped then
+					startService.start()
+					startService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
+				end if
+			End Using
 		catch sex as System.Exception
 			bException = True
 		end try
@@ -83,8 +85,8 @@ Partial Public Class MainForm
 			showError("ConnectToLocalService() failed")
 		end if
 		If bException Then
-			' When starting the service threw, loading continues on this thread after DriverInit
-			' instead of calling loadNext directly.
+			' When starting the service threw, or it did not reach the running state, loading
+			' continues after DriverInit, shown by this thread, instead of calling loadNext directly.
 			dim driverThread as New  System.Threading.Thread(Addressof myFirstBacon)
 			driverThread.start()
 		Else	
@@ -117,9 +119,10 @@ Partial Public Class MainForm
 		di.showDialog()
 		System.Threading.Thread.Sleep(500)
 		if ConnectToLocalService() then
-			showError("Service connected.")
+			Me.Invoke(Sub() showError("Service connected."))
 		end if
-		loadNext()
+		' The window's controls belong to the form's thread.
+		Me.Invoke(New MethodInvoker(AddressOf loadNext))
 	End Sub	
 	''' <summary>
 	''' After the loop i equals bundleOut.Count, so this returns True only when at least one output
@@ -277,6 +280,7 @@ Partial Public Class MainForm
 	Private Function BuildTree() As Boolean
 		Dim intReturn As Object
 		treeView1.Nodes.Clear()
+		bundleOut.Clear()
 		intReturn = 0
 		If GetBundlesNames(intReturn) Then
 			If IsArray(intReturn) Then
@@ -337,8 +341,8 @@ Partial Public Class MainForm
 	End Function
 	
 	''' <summary>
-	''' Also appends each port to rsvdPorts and bundleOut without clearing them first, so every call
-	''' adds the ports again.
+	''' Also appends each port to rsvdPorts and bundleOut. BuildTree clears bundleOut first; rsvdPorts
+	''' is not cleared, so every call adds the ports to it again.
 	''' </summary>
 	Private Function BuildSubTree(sBundle As String, side As portSide, sKey As String, node As TreeNode ) As Boolean
 		Dim fRet As Object 

@@ -16,6 +16,7 @@ Public Class PortManagerTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Control.CheckForIllegalCrossThreadCalls = False
         If form IsNot Nothing AndAlso Not form.IsDisposed Then form.Dispose()
     End Sub
 
@@ -46,6 +47,8 @@ Public Class PortManagerTests
         Assert.Contains("Complete.", steps)
         setup.Invoke(Sub() setup.Btn_proceedClick(Nothing, EventArgs.Empty))
         WaitFor(Function() Not setup.Visible, "the setup dialog to close")
+        ' The rest of the loading touches the window only from the window's own thread.
+        Control.CheckForIllegalCrossThreadCalls = True
         WaitFor(Function() Ctl(Of Button)("btn_commit").Enabled OrElse Ctl(Of Button)("btn_reset").Enabled, "the main window to load")
     End Sub
 
@@ -96,6 +99,21 @@ Public Class PortManagerTests
         Assert.StartsWith("QuariRia COM Ports [bundle.bmp]" & vbLf & "  IN [in.bmp]" & vbLf & "    COM20 [VirtualMain.bmp]", TreeText())
         Assert.True(Ctl(Of Button)("btn_reset").Enabled)
         Assert.False(Ctl(Of Button)("btn_commit").Enabled)
+        ' A rebuild with another input lists each output once.
+        Ctl(Of ComboBox)("cbo_input").SelectedItem = "COM25"
+        form.Btn_commitClick(Nothing, EventArgs.Empty)
+        Assert.Equal("bundle QuariRia COM Ports" & vbLf & "port 0 2 COM25" & vbLf & "port 1 2 COM21" & vbLf & "port 1 2 COM22" & vbLf,
+                     File.ReadAllText(statePath).Replace(vbCrLf, vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub TheSetupDialogWritesItsStepsFromItsOwnThread()
+        Control.CheckForIllegalCrossThreadCalls = True
+        Dim setup As New DriverInit()
+        setup.Show()
+        WaitFor(Function() setup.Controls("btn_proceed").Enabled, "the setup to finish")
+        Assert.Contains("Complete.", setup.Controls("txt_status").Text)
+        setup.Dispose()
     End Sub
 
     <Fact>
