@@ -143,12 +143,11 @@ Public Class ComPortMgr
 		End If
 
 		myBaudRate = 38400
-        comm.BaudRate = myBaudRate
-        comm.Encoding = System.Text.Encoding.UTF8
-        comm.PortName = s_port
-        comm.ReadTimeout = 60000
-
 		Try
+            comm.BaudRate = myBaudRate
+            comm.Encoding = System.Text.Encoding.UTF8
+            comm.PortName = s_port
+            comm.ReadTimeout = 60000
             comm.Open()
 		Catch ex As Exception
 			xerr = "StartPort-Failed to open " + s_port + ". Please make sure the port exists and is accessible.#"
@@ -189,7 +188,8 @@ Public Class ComPortMgr
 				l_cycle += l_chunk
 			Loop While l_length > 0 AndAlso l_chunk > 0
 		Catch ex As Exception
-
+			' Only what was read goes on.
+			ReDim Preserve byteArr(l_cycle - 1)
 		End Try
 
 		If doLog > 0 Then

@@ -103,13 +103,14 @@ Public Class ConfigMaster
                 addSetting(keys(indx), vals(indx))
             End If
         Next
-        _autoconnect = Convert.ToInt32(ConfigurationManager.AppSettings.Item("autoconnect"))
-        _comport = ConfigurationManager.AppSettings.Item("comport")
-        _vportPref = Convert.ToInt32(ConfigurationManager.AppSettings.Item("vportPref"))
-        _protocol = ConfigurationManager.AppSettings.Item("protocol")
-        _logsession = Convert.ToInt32(ConfigurationManager.AppSettings.Item("logsession"))
-        _notifydcon = Convert.ToInt32(ConfigurationManager.AppSettings.Item("notifydcon"))
-        _notifytime = Convert.ToInt32(ConfigurationManager.AppSettings.Item("notifytime"))
+        ' A key that could not be added keeps the default above.
+        _autoconnect = Convert.ToInt32(If(ConfigurationManager.AppSettings.Item("autoconnect"), _autoconnect))
+        _comport = If(ConfigurationManager.AppSettings.Item("comport"), _comport)
+        _vportPref = Convert.ToInt32(If(ConfigurationManager.AppSettings.Item("vportPref"), _vportPref))
+        _protocol = If(ConfigurationManager.AppSettings.Item("protocol"), _protocol)
+        _logsession = Convert.ToInt32(If(ConfigurationManager.AppSettings.Item("logsession"), _logsession))
+        _notifydcon = Convert.ToInt32(If(ConfigurationManager.AppSettings.Item("notifydcon"), _notifydcon))
+        _notifytime = Convert.ToInt32(If(ConfigurationManager.AppSettings.Item("notifytime"), _notifytime))
         _license = ConfigurationManager.AppSettings.Item("license")
     End Sub
 
@@ -137,6 +138,7 @@ Public Class ConfigMaster
         settings.Item("protocol").Value = _protocol
         settings.Item("logsession").Value = _logsession.ToString
         settings.Item("notifydcon").Value = _notifydcon.ToString
+        settings.Item("notifytime").Value = _notifytime.ToString
         settings.Item("license").Value = _license
         ' Save changes
         Try

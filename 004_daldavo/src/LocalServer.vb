@@ -199,9 +199,13 @@ Public Class LocalServer
             Try
                 clientSocket = serverSocket.AcceptTcpClient()
                 aClient = New ClientHandle(clientSocket, Me)
-                aClient.startClient(clientCount.ToString())
+                ' The handler is attached first, so a viewer that sends its password at once is
+                ' still reported.
                 AddHandler aClient.clientStatus, AddressOf clientStatusHandler
-                clientList.Add(aClient)
+                aClient.startClient(clientCount.ToString())
+                SyncLock clientList
+                    clientList.Add(aClient)
+                End SyncLock
             Catch ex As Exception
                 servStop()
                 RaiseEvent localServConnected(False)
@@ -220,7 +224,7 @@ Public Class LocalServer
             If serverSocket IsNot Nothing Then
                 If clientList.Count > 0 Then
                     Dim clientItem As ClientHandle
-                    For Each clientItem In clientList.ToArray()
+                    For Each clientItem In clientSnapshot()
                         clientItem.stopClient()
                         If clientItem.isAuth Then usageRpt.storeClientXml(clientItem.cid, clientItem.dumpData)
                     Next
@@ -230,14 +234,19 @@ Public Class LocalServer
         Catch ex As Exception
             ' Ignore issues on close
         End Try
-        clientList.Clear()
-        ' servStop is reached from the accept loop's catch, from callers and from getDefaultIP.
-        ' This flag keeps the summary to one per session.
-        If useReported = False Then
-            useReported = True
-            usageRpt.stamp()
-            doReport()
-        End If
+        SyncLock clientList
+            clientList.Clear()
+        End SyncLock
+        ' servStop is reached from the accept loop's catch, from callers and from getDefaultIP,
+        ' at once when stopping the listener ends the accept loop. This flag, checked under the
+        ' lock, keeps the summary to one per session.
+        SyncLock Me
+            If useReported = False Then
+                useReported = True
+                usageRpt.stamp()
+                doReport()
+            End If
+        End SyncLock
         Return True
     End Function
 
@@ -256,7 +265,7 @@ Public Class LocalServer
         Do While running
             dumpList = New List(Of ClientHandle)
             If clientList.Count > 0 Then
-                For Each clientItem In clientList.ToArray()
+                For Each clientItem In clientSnapshot()
                     Try
                         If clientItem.connected = False Then
                             dumpList.Add(clientItem)
@@ -274,7 +283,9 @@ Public Class LocalServer
                     emsg = "LocalClientDisconnected-" + cid + "#"
                     RaiseEvent localServStatus(emsg)
                 End If
-                clientList.Remove(clientItem)
+                SyncLock clientList
+                    clientList.Remove(clientItem)
+                End SyncLock
             Next
 
             If sendCounts Then
@@ -297,6 +308,16 @@ Public Class LocalServer
         Loop
     End Sub
 
+    ''' <summary>
+    ''' A copy of the viewer list, taken under the lock that the accept and monitor threads hold
+    ''' while they change it.
+    ''' </summary>
+    Private Function clientSnapshot() As ClientHandle()
+        SyncLock clientList
+            Return clientList.ToArray()
+        End SyncLock
+    End Function
+
     Public Function liveLocalStats() As String
         Dim clientItem As ClientHandle
         Dim retStuff As StringBuilder
@@ -305,7 +326,7 @@ Public Class LocalServer
         retStuff = New StringBuilder
         retStuff.Append("<?xml version=""1.0""?>" & ControlChars.CrLf & "<Clients>" & ControlChars.CrLf)
 
-        For Each clientItem In clientList.ToArray()
+        For Each clientItem In clientSnapshot()
             liveSimple = clientItem.liveClientSimple
             retStuff.Append(liveSimple)
         Next
@@ -320,7 +341,7 @@ Public Class LocalServer
     Private Sub histLoader()
         Dim clientItem As ClientHandle
 
-        For Each clientItem In clientList.ToArray()
+        For Each clientItem In clientSnapshot()
             Try
                 If clientItem.connected And clientItem.hasLatest = False Then
                     clientItem.loadHistory(hstBuf.ToArray())
@@ -340,7 +361,7 @@ Public Class LocalServer
         Dim data As Byte() = bitFiddler_enc(stuff)
         Dim clientItem As ClientHandle
 
-        For Each clientItem In clientList.ToArray()
+        For Each clientItem In clientSnapshot()
             Try
                 If clientItem.connected And clientItem.hasLatest Then
                     clientItem.receiveData(data)
@@ -365,7 +386,7 @@ Public Class LocalServer
 
         hstBuf.Clear()
         initStenoID()
-        For Each clientItem In clientList.ToArray()
+        For Each clientItem In clientSnapshot()
             If clientItem.connected Then
                 clientItem.receiveData(data)
                 clientItem.resetSteno()
@@ -550,8 +571,8 @@ Public Class LocalServer
     End Function
 
     ''' <summary>
-    ''' Bytes above 128 become a two-byte UTF-8 pair: 0xC0 Or (b &gt;&gt; 6), then 0x80 Or (b And
-    ''' 0x3F). For example 0xE9 gives 0xC3 0xA9. Bytes up to 128 pass through unchanged, and the
+    ''' Bytes from 128 up become a two-byte UTF-8 pair: 0xC0 Or (b &gt;&gt; 6), then 0x80 Or (b And
+    ''' 0x3F). For example 0xE9 gives 0xC3 0xA9. Bytes below 128 pass through unchanged, and the
     ''' output is at most twice the input length.
     ''' </summary>
     Private Function bitFiddler_enc(ByVal data As Byte()) As Byte()
@@ -560,7 +581,7 @@ Public Class LocalServer
         Dim gtBytes As New List(Of Byte)
 
         For i As Integer = 0 To data.Length - 1
-            If data(i) > 128 Then
+            If data(i) >= 128 Then
                 nB = (&HC0 Or data(i) >> 6)
                 gtBytes.Add(nB)
                 nBs = (&H80 Or data(i) And &H3F)

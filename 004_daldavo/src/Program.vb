@@ -19,7 +19,7 @@ Module Program
     ''' </summary>
     Private Const KeepLogs As Integer = 4
     Private running As Boolean
-    Private outq As List(Of String)
+    Private outq As ArrayList
     Private licenseStatus As Boolean
     Private tmRemain As Integer
     Private localSrv As LocalServer
@@ -181,7 +181,7 @@ Module Program
     ''' </summary>
     Public Function setStenoProtocol(ByVal proto As String) As String
 
-        Dim protocols As String = "caseview:bridge:keyboard:", info As String, protomatch As String = proto.ToLower & ":"
+        Dim protocols As String = ":caseview:bridge:keyboard:", info As String, protomatch As String = ":" & proto.ToLower & ":"
 
         If protocols.IndexOf(protomatch) > -1 Then
             stenoProtocol = proto
@@ -609,7 +609,7 @@ Module Program
                 upWatcher = New Thread(AddressOf checkUpdateProcess)
                 upWatcher.Start()
             Catch ex As Exception
-
+                outq.Add("SetConfirm-true#")
             End Try
         End If
 
@@ -916,7 +916,8 @@ Module Program
         Dim sendThread As Thread, userInput As String = "", returnMsg As String = ""
 
         running = True
-        outq = New List(Of String)
+        ' Events, the check-in and the update watcher add from their own threads.
+        outq = ArrayList.Synchronized(New ArrayList)
 
         btsIn = 0
         btsOut = 0

@@ -105,6 +105,7 @@ Public Class RemoteFMS
         Try
             connInfo = smgr.smgrConnectInfo(dskey)
             If connInfo.dsKey Is Nothing Then
+                dskey = ""
                 statusMsg = "'" & depoKey & "' is not a valid key."
                 Exit Try
             End If
@@ -137,7 +138,14 @@ Public Class RemoteFMS
 
     Public Sub connectionStop()
         bUserConn = True
-        If Not bConnected Then Exit Sub
+        If Not bConnected Then
+            ' A reconnect under way stops as well, closed as when it gives up.
+            If ncTimer IsNot Nothing AndAlso username.Length > 0 Then
+                destroyNetConn("Reconnect stopped")
+                RaiseEvent actionStatus("RemoteClosed" & "#")
+            End If
+            Exit Sub
+        End If
         username = ""
         successURL = ""
         remoteConnection.Close()
@@ -271,13 +279,14 @@ Public Class RemoteFMS
             Dim x As String = "RecentRemoteUsers-" & bx.ToString
             RaiseEvent actionStatus(x)
         Catch ex As System.Exception
-
+            RaiseEvent actionStatus("RecentRemoteUsers-Failed. " & ex.Message)
         End Try
     End Sub
 
     Private Sub connectHandler(ByVal sender As Object, ByVal evt As System.EventArgs)
         bConnected = True
         bconnProc = False
+        ncCount = 0
         successURL = remoteConnection.Uri.ToString
         ncTimer.Change(0, Threading.Timeout.Infinite)
         If clientHB Is Nothing Then
@@ -352,6 +361,8 @@ Public Class RemoteFMS
     End Sub
 
     Private Sub ackHandler(ByVal obj As Object)
+        ' clearRemoteSteno may have emptied the queue before this acknowledgement came.
+        If myFifo.Count = 0 Then Exit Sub
         Dim bct As Integer = myFifo.Dequeue
         undelivered.RemoveRange(0, bct)
     End Sub

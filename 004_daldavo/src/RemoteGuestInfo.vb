@@ -124,17 +124,17 @@ Public Class RemoteGuestInfo
     Function xmldump() As String
         Dim bx As New System.Text.StringBuilder("<Client>")
 
-        bx.Append("<ClientId>" & rgi_dskey & "</ClientId>")
-        bx.Append("<UserName>" & rgi_name & "</UserName>")
-        bx.Append("<Browser>" & rgi_browser & "</Browser>")
-        bx.Append("<FPVersion>" & rgi_fpver & "</FPVersion>")
-        bx.Append("<ip>" & rgi_ipaddr & "</ip>")
-        bx.Append("<OS>" & rgi_os & "</OS>")
+        bx.Append("<ClientId>" & System.Security.SecurityElement.Escape(rgi_dskey) & "</ClientId>")
+        bx.Append("<UserName>" & System.Security.SecurityElement.Escape(rgi_name) & "</UserName>")
+        bx.Append("<Browser>" & System.Security.SecurityElement.Escape(rgi_browser) & "</Browser>")
+        bx.Append("<FPVersion>" & System.Security.SecurityElement.Escape(rgi_fpver) & "</FPVersion>")
+        bx.Append("<ip>" & System.Security.SecurityElement.Escape(rgi_ipaddr) & "</ip>")
+        bx.Append("<OS>" & System.Security.SecurityElement.Escape(rgi_os) & "</OS>")
         bx.Append("<chatGroupID>" & rgi_dcgid & "</chatGroupID>")
         If rgi_group.Length > 0 Then
-            bx.Append("<chatGroupName>" & rgi_group & "</chatGroupName>")
+            bx.Append("<chatGroupName>" & System.Security.SecurityElement.Escape(rgi_group) & "</chatGroupName>")
         End If
-        bx.Append("<ClientType>" & rgi_clienttype & "</ClientType>")
+        bx.Append("<ClientType>" & System.Security.SecurityElement.Escape(rgi_clienttype) & "</ClientType>")
         bx.Append("<StartTime>" & rgi_tmstart & "</StartTime>")
         If rgi_tmstop.Length > 0 Then
             bx.Append("<StopTime>" & rgi_tmstop & "</StopTime>")

@@ -207,7 +207,7 @@ Public Class ClientHandle
                     cyc_len = myHistory.Count
                 End If
 
-                If Convert.ToInt32(myHistory(cyc_len - 1)) > 192 Then
+                If cyc_len < myHistory.Count AndAlso Convert.ToInt32(myHistory(cyc_len - 1)) > 192 Then
                     cyc_len += 1
                     b_hasMore = True
                 End If
@@ -227,29 +227,37 @@ Public Class ClientHandle
             Exit Sub
         End Try
 
-        If hBuffer.Count > 0 Then
-            cyc_len = 1024
+        ' receiveData waits while what it buffered is sent, so nothing is left behind when loading
+        ' ends.
+        SyncLock hBuffer
+            If hBuffer.Count > 0 Then
+                cyc_len = 1024
+                Try
+                    While hBuffer.Count > 0
+                        If cyc_len > hBuffer.Count Then
+                            cyc_len = hBuffer.Count
+                        End If
+
+                        zd2 = hBuffer.GetRange(0, cyc_len).ToArray()
+                        nStream.Write(zd2, 0, zd2.Length)
+                        nStream.Flush()
+                        System.Threading.Thread.Sleep(50)
+                        hBuffer.RemoveRange(0, cyc_len)
+                        cyc_len = 1024
+                    End While
+                Catch ex As Exception
+
+                End Try
+            End If
+
+            bytesToSend = New Byte() {32, 8}
             Try
-                While hBuffer.Count > 0
-                    If cyc_len > hBuffer.Count Then
-                        cyc_len = hBuffer.Count
-                    End If
-
-                    zd2 = hBuffer.GetRange(0, cyc_len).ToArray()
-                    nStream.Write(zd2, 0, zd2.Length)
-                    nStream.Flush()
-                    System.Threading.Thread.Sleep(50)
-                    hBuffer.RemoveRange(0, cyc_len)
-                    cyc_len = 1024
-                End While
+                nStream.Write(bytesToSend, 0, 2)
             Catch ex As Exception
-
+                gotClient = False
             End Try
-        End If
-
-        bytesToSend = New Byte() {32, 8}
-        nStream.Write(bytesToSend, 0, 2)
-        loading = False
+            loading = False
+        End SyncLock
     End Sub
 
     Public Sub receiveData(ByVal data() As Byte)
@@ -257,16 +265,18 @@ Public Class ClientHandle
             Exit Sub
         End If
 
-        If loading Then
-            hBuffer.AddRange(data)
-        Else
-            Try
-                nStream.Write(data, 0, data.Length)
-                nStream.Flush()
-            Catch ex As Exception
-                stopClient()
-            End Try
-        End If
+        SyncLock hBuffer
+            If loading Then
+                hBuffer.AddRange(data)
+            Else
+                Try
+                    nStream.Write(data, 0, data.Length)
+                    nStream.Flush()
+                Catch ex As Exception
+                    stopClient()
+                End Try
+            End If
+        End SyncLock
     End Sub
 
     Private Sub doChat()
@@ -403,7 +413,7 @@ Public Class ClientHandle
     Public Function uniqid() As String
         Dim strID As String
 
-        strID = DateTime.Now.ToString.GetHashCode.ToString("x")
+        strID = DateTime.Now.ToString("o").GetHashCode.ToString("x")
 
         Return strID
     End Function

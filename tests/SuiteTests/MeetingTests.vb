@@ -74,6 +74,7 @@ Public Class MeetingTests
     <Fact>
     Public Sub StartRemoteJoinsTheMeetingOnlyWithAKnownKey()
         Assert.Equal("StartRemote-Failed. Invalid credentials#", d.Ask("StartRemote-bob,NOSUCHKEY"))
+        Assert.Equal("StartRemote-Failed. Invalid credentials#", d.Ask("StartRemote-bob,NOSUCHKEY"))
         Assert.StartsWith("StartRemote-Failed.", d.Ask("StartRemote-bob"))
         Connect()
     End Sub
@@ -99,13 +100,13 @@ Public Class MeetingTests
         Assert.Equal("ListRemoteUsers-0#", d.Ask("ListRemoteUsers"))
         Assert.Equal("RemoteClientDetails-<?xml version=""1.0""?><Client></Client>#", d.Ask("RemoteClientDetails-annkey"))
         Connect()
-        Using guest As TcpClient = JoinAsGuest("Ann", "annkey")
+        Using guest As TcpClient = JoinAsGuest("Ann & <Co>", "annkey")
             d.Expect("SetStatistic-Remote User Connections,1#")
             Assert.Equal("RemoteClientConnected-annkey#", d.Expect("RemoteClientConnected-"))
             Dim list As String = d.Ask("ListRemoteUsers")
             Assert.Contains("<Clients>", list)
-            Assert.Contains("<Client><ClientId>annkey</ClientId><UserName>Ann</UserName>", list)
-            Assert.StartsWith("RemoteClientDetails-<?xml version=""1.0""?><Client><ClientId>annkey</ClientId><UserName>Ann</UserName>",
+            Assert.Contains("<Client><ClientId>annkey</ClientId><UserName>Ann &amp; &lt;Co&gt;</UserName>", list)
+            Assert.StartsWith("RemoteClientDetails-<?xml version=""1.0""?><Client><ClientId>annkey</ClientId><UserName>Ann &amp; &lt;Co&gt;</UserName>",
                               d.Ask("RemoteClientDetails-annkey"))
         End Using
         d.Expect("SetStatistic-Remote User Connections,0#")
@@ -123,6 +124,15 @@ Public Class MeetingTests
         Assert.Equal("ClearSteno-Success#", d.Ask("ClearSteno"))
         WaitForTranscript("")
         Assert.Equal("StopRemote-Closing#", d.Ask("StopRemote"))
+        d.Expect("RemoteClosed#")
+    End Sub
+
+    <Fact>
+    Public Sub StopRemoteEndsTheReconnectAfterTheServerWentAway()
+        Connect()
+        servers(0).Kill()
+        d.Expect("RemoteLog-Disconnected. Attempting to reconnect#")
+        d.Send("StopRemote")
         d.Expect("RemoteClosed#")
     End Sub
 
