@@ -95,7 +95,7 @@ Module Program
     Private Sub initStreamLog()
 
         Dim ctm As DateTime = DateTime.Now
-        Dim logDir As DirectoryInfo = New DirectoryInfo(My.Application.Info.DirectoryPath)
+        Dim logDir As DirectoryInfo = New DirectoryInfo(Directory.GetCurrentDirectory())
         Dim rLogs As FileInfo() = logDir.GetFiles("stream.*.log")
         If rLogs.Length >= KeepLogs Then
             Array.Sort(rLogs, AddressOf compareFileDate)
@@ -113,8 +113,8 @@ Module Program
             End While
         End If
 
-        ' A relative path puts the log in the working directory, so cleanup only sees these files
-        ' when that is the application directory. The ten-digit stamp has no year.
+        ' A relative path puts the log in the working directory, where the cleanup above looks.
+        ' The ten-digit stamp has no year.
         Dim streamPath As String = "stream." & ctm.ToString("MMddHHmmss") & ".log"
         inputLog = New FileStream(streamPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
 

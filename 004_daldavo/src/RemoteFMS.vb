@@ -493,6 +493,7 @@ Public Class RemoteFMS
         msg = "Connecting to: " & connstr
         RaiseEvent remoteConnStatus(msg)
         ncCount = 0
+        If ncTimer IsNot Nothing Then ncTimer.Dispose()
         ncTimer = New System.Threading.Timer(AddressOf ncTickHandler, myInfo, 100, 10000)
 
     End Sub
