@@ -437,9 +437,10 @@ namespace MMInetInteropDll
 
 
 		/// <summary>
-		/// Fills ipfRow with every IPv4 route row whose destination is 0.0.0.0 and returns the last GetIpForwardTable result,
-		/// where 0 means ipfRow was replaced. If the first call does not report 122, ipfRow is left
-		/// as the caller passed it. Callers pass an empty array, so they then see length 0.
+		/// Fills ipfRow with every IPv4 route row whose destination is 0.0.0.0 and returns the last
+		/// GetIpForwardTable result, where 0 means ipfRow was replaced. If the first call does not
+		/// report 122, or the second fails, ipfRow is left as the caller passed it. Callers pass an
+		/// empty array, so they then see length 0.
 		/// </summary>
 		private static int getDestZeroRowforIpv4(ref IPFORWARDROW[] ipfRow)
 		{
