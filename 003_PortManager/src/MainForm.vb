@@ -86,7 +86,7 @@ Partial Public Class MainForm
 		end if
 		If bException Then
 			' When starting the service threw, or it did not reach the running state, loading
-			' continues after DriverInit, shown by this thread, instead of calling loadNext directly.
+			' continues after DriverInit through this thread instead of calling loadNext directly.
 			dim driverThread as New  System.Threading.Thread(Addressof myFirstBacon)
 			driverThread.start()
 		Else	
@@ -116,12 +116,12 @@ Partial Public Class MainForm
 
 		System.Threading.Thread.Sleep(500)
 		Dim di As New DriverInit
-		di.showDialog()
+		' The dialog and the window's controls belong to the form's thread.
+		Me.Invoke(Sub() di.showDialog())
 		System.Threading.Thread.Sleep(500)
 		if ConnectToLocalService() then
 			Me.Invoke(Sub() showError("Service connected."))
 		end if
-		' The window's controls belong to the form's thread.
 		Me.Invoke(New MethodInvoker(AddressOf loadNext))
 	End Sub	
 	''' <summary>

@@ -13,6 +13,8 @@ Public Class PortManagerTests
 
     Public Sub New()
         Environment.SetEnvironmentVariable("SERIAL_SPLITTER_STATE", statePath)
+        ' Every control is to be touched only from the thread that made it.
+        Control.CheckForIllegalCrossThreadCalls = True
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -33,23 +35,30 @@ Public Class PortManagerTests
         End While
     End Sub
 
-    ''' <summary>Opens the window and answers the first-time setup dialog, as a user would.</summary>
+    ''' <summary>
+    ''' Opens the window and answers the first-time setup dialog, as a user would. The dialog is
+    ''' modal on this thread, inside WaitFor's DoEvents, so another thread answers it.
+    ''' </summary>
     Private Sub Start()
         form = New MainForm()
+        Dim steps As String = Nothing
+        Dim answer As New Thread(Sub()
+                                     Dim setup As DriverInit = Nothing
+                                     While setup Is Nothing OrElse Not setup.Controls("btn_proceed").Enabled
+                                         Thread.Sleep(50)
+                                         setup = Application.OpenForms.OfType(Of DriverInit)().FirstOrDefault(Function(f) f.Visible)
+                                     End While
+                                     setup.Invoke(Sub()
+                                                      steps = setup.Controls("txt_status").Text
+                                                      setup.Btn_proceedClick(Nothing, EventArgs.Empty)
+                                                  End Sub)
+                                 End Sub)
+        answer.IsBackground = True
+        answer.Start()
         form.Show()
-        Dim setup As DriverInit = Nothing
-        WaitFor(Function()
-                    setup = Application.OpenForms.OfType(Of DriverInit)().FirstOrDefault(Function(f) f.Visible)
-                    Return setup IsNot Nothing AndAlso setup.Controls("btn_proceed").Enabled
-                End Function, "the setup dialog to finish")
-        Dim steps As String = setup.Controls("txt_status").Text
+        WaitFor(Function() Ctl(Of Button)("btn_commit").Enabled OrElse Ctl(Of Button)("btn_reset").Enabled, "the main window to load")
         Assert.Contains("Installing virtual port drivers...", steps)
         Assert.Contains("Complete.", steps)
-        setup.Invoke(Sub() setup.Btn_proceedClick(Nothing, EventArgs.Empty))
-        WaitFor(Function() Not setup.Visible, "the setup dialog to close")
-        ' The rest of the loading touches the window only from the window's own thread.
-        Control.CheckForIllegalCrossThreadCalls = True
-        WaitFor(Function() Ctl(Of Button)("btn_commit").Enabled OrElse Ctl(Of Button)("btn_reset").Enabled, "the main window to load")
     End Sub
 
     Private Function TreeText() As String
@@ -104,16 +113,6 @@ Public Class PortManagerTests
         form.Btn_commitClick(Nothing, EventArgs.Empty)
         Assert.Equal("bundle QuariRia COM Ports" & vbLf & "port 0 2 COM25" & vbLf & "port 1 2 COM21" & vbLf & "port 1 2 COM22" & vbLf,
                      File.ReadAllText(statePath).Replace(vbCrLf, vbLf))
-    End Sub
-
-    <Fact>
-    Public Sub TheSetupDialogWritesItsStepsFromItsOwnThread()
-        Control.CheckForIllegalCrossThreadCalls = True
-        Dim setup As New DriverInit()
-        setup.Show()
-        WaitFor(Function() setup.Controls("btn_proceed").Enabled, "the setup to finish")
-        Assert.Contains("Complete.", setup.Controls("txt_status").Text)
-        setup.Dispose()
     End Sub
 
     <Fact>
