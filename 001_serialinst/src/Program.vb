@@ -113,8 +113,8 @@ Module Program
                     pname = pNames(i)
                     pIn = pname + "\IN"
                     pOut = pname + "\OUT"
-                    BuildSubversive(pname, portSide.portInput, pIn)
-                    BuildSubversive(pname, portSide.portOutput, pOut)
+                    BuildReservedList(pname, portSide.portInput, pIn)
+                    BuildReservedList(pname, portSide.portOutput, pOut)
                 Next
             End If
         Else
@@ -124,11 +124,11 @@ Module Program
     End Sub
 
     '***************************************************
-    'Name : BuildSubversive
+    'Name : BuildReservedList
     'Purpose : generate list of ports for given bundle and side
-    'Parameters: bundle name, port side, HKEY for subversive list
+    'Parameters: bundle name, port side, HKEY for reserved list
     '***************************************************
-    Private Function BuildSubversive(ByVal sBundle As String, ByVal side As portSide, ByVal sKey As String) As Boolean
+    Private Function BuildReservedList(ByVal sBundle As String, ByVal side As portSide, ByVal sKey As String) As Boolean
         Dim ports As New Object
         Dim Ports_Arr() As String
         Dim i As Integer

@@ -298,8 +298,8 @@ Partial Public Class MainForm
 						dim keyBase As String = sBundles(i)
 						dim keyIn As String = keyBase & "\" & "IN"
 						dim keyOut As String = keyBase & "\" & "OUT"
-						BuildSubversive(keyBase, portSide.portInput, keyIn)
-						BuildSubversive(keyBase, portSide.portOutput, keyOut)
+						BuildReservedList(keyBase, portSide.portInput, keyIn)
+						BuildReservedList(keyBase, portSide.portOutput, keyOut)
 					End If
 				Next i				
 				ShowError("Initialization complete.")
@@ -451,7 +451,7 @@ Partial Public Class MainForm
 		Return True
 	End Function
 	
-	Private Function BuildSubversive(sBundle As String, side As portSide, sKey As String) As Boolean
+	Private Function BuildReservedList(sBundle As String, side As portSide, sKey As String) As Boolean
 		Dim fRet As Object 
 		Dim fRet2 As Object
 		Dim i As Integer
