@@ -272,7 +272,6 @@ Module Program
     '        : before installation
     '***************************************************
     Private Function readyForInstall() As Boolean
-        Dim old As Boolean = False
         Dim rdy As Boolean = True
         Try
             ' Reading Status throws if the service does not exist. That exception is the only path
@@ -282,11 +281,9 @@ Module Program
             If (sc.Status = ServiceProcess.ServiceControllerStatus.Stopped) Then
                 sc.Start()
             End If
-            old = True
             rdy = False
             System.Console.WriteLine("Existing installation detected.")
         Catch ex As Exception
-            old = False
         End Try
 
         Return rdy
