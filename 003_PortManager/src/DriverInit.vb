@@ -12,7 +12,7 @@ Public Partial Class DriverInit
 	Sub DriverInitLoad(ByVal sender As Object, ByVal e As EventArgs)
 		' Setup runs on a separate thread so the form can appear before the installers block on
 		' WaitForExit.
-		Dim t = New Thread(AddressOf doMagic)
+		Dim t = New Thread(AddressOf installDrivers)
 		t.Start()
 	End Sub
 	
@@ -24,7 +24,7 @@ Public Partial Class DriverInit
 		Me.Invoke(Sub() txt_status.AppendText(msg))
 	End Sub
 	
-	Private Sub doMagic()
+	Private Sub installDrivers()
 		Thread.Sleep(100)
 		showStatus("Preparing for first time use..." & vbNewLine)
 

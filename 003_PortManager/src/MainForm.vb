@@ -11,7 +11,6 @@ Partial Public Class MainForm
 	''' </summary>
 	Private hasBundle As Boolean = False
 	Private initComplete As Boolean = False
-	Private axn as String
 	
 	''' <summary>
 	''' These values go to BundleAddPort as the port type, and BundleGetPortType results are cast
@@ -66,7 +65,6 @@ Partial Public Class MainForm
 	Public Sub MainFormLoad(sender As Object, e As EventArgs) 
 		showError("Getting system info...")
 		Dim bException As Boolean = False
-		Dim realResult As Integer
 		try
 			Using startService as New System.ServiceProcess.ServiceController ("splitter_share_service")
 				if startService.Status = ServiceProcess.ServiceControllerStatus.Stopped then
@@ -74,10 +72,10 @@ Partial Public Class MainForm
 					startService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
 				end if
 			End Using
-		catch sex as System.Exception
+		catch ex as System.Exception
 			bException = True
 		end try
-		realResult = loadRealPorts
+		loadRealPorts
 		
 		' And does not short-circuit, so ConnectToLocalService runs even after an exception. The
 		' failure message is shown only when the service started normally.
@@ -87,7 +85,7 @@ Partial Public Class MainForm
 		If bException Then
 			' When starting the service threw, or it did not reach the running state, loading
 			' continues after DriverInit through this thread instead of calling loadNext directly.
-			dim driverThread as New  System.Threading.Thread(Addressof myFirstBacon)
+			dim driverThread as New  System.Threading.Thread(Addressof runDriverInit)
 			driverThread.start()
 		Else	
 			loadNext
@@ -112,7 +110,7 @@ Partial Public Class MainForm
 	''' Waits 500 ms before and after the DriverInit dialog, then retries the connection and
 	''' finishes loading whether or not it succeeded.
 	''' </summary>
-	Private Sub myFirstBacon()
+	Private Sub runDriverInit()
 
 		System.Threading.Thread.Sleep(500)
 		Dim di As New DriverInit
@@ -504,15 +502,15 @@ Partial Public Class MainForm
 	Private Function availablePortList() As String()
 		Dim i As Integer = 1
 		Dim tmpStr As String = ""
-		Dim excludedPorts As New List(Of String)
+		Dim availablePorts As New List(Of String)
 		while i <= 256
 			tmpstr = "COM" & i.ToString()
 			If rsvdPorts.IndexOf(tmpStr) < 0 Then
-				excludedPorts.Add(tmpStr) 
+				availablePorts.Add(tmpStr) 
 			End if
 			i += 1
 		End while		
-		Return excludedPorts.ToArray()
+		Return availablePorts.ToArray()
 	End Function
 	
 	Public Sub bundleChanged(sender As Object, e As EventArgs)
