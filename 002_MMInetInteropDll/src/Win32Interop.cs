@@ -127,12 +127,12 @@ namespace MMInetInteropDll
 				//
 				//Read first four bytes that contain the number of structures in the buffer.
 				//
-				dwNumberOfItems = (int) Marshal.ReadInt32(pList, 0);
+				dwNumberOfItems = Marshal.ReadInt32(pList, 0);
 
 				//
 				// Read next four bytes that contain the index of the first structure in the buffer.
 				//
-				dwIndex =(int) Marshal.ReadInt32(pList, 4);
+				dwIndex = Marshal.ReadInt32(pList, 4);
 
 				// A count of 0 gives an empty array and skips the loop below.
 				InterfaceInfo = new WLAN_INTERFACE_INFO[dwNumberOfItems];
@@ -558,7 +558,7 @@ namespace MMInetInteropDll
 					for (int i = 0; i < ilist.dwNumberOfItems; i++) 
 					{
 							
-						info = (WLAN_INTERFACE_INFO) ilist.InterfaceInfo[i];
+						info = ilist.InterfaceInfo[i];
 						StringBuilder str=new StringBuilder(240);
 						// 38 chars cover the braced GUID text, plus 1 for the terminator.
 						// StringFromGUID2 returns 0, the number of chars written, when the buffer
