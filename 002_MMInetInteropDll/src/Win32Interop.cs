@@ -473,10 +473,10 @@ namespace MMInetInteropDll
 				// right after.
 				if(lreturn == ERROR_SUCCESS)
 				{
-					IPForwardTable retorTable = ReadIPForwardTable(ptr);
+					IPForwardTable forwardTable = ReadIPForwardTable(ptr);
 
 					// array of default route rows (route table entries with dest 0).
-					ipfRow = Array.FindAll(retorTable.Table, r => r.dwForwardDest == 0);
+					ipfRow = Array.FindAll(forwardTable.Table, r => r.dwForwardDest == 0);
 				}
 				// This is safe only because ReadIPForwardTable has already copied every row out of
 				// the buffer.
@@ -604,12 +604,12 @@ namespace MMInetInteropDll
 		private static int getWirelessEthernetInfo(ref IPFORWARDROW[] ipfRow, ref IPFORWARDROW ethernetCard, ref IPFORWARDROW wireLessCard)
 		{
 			int lRetval = 0;
-			string wiresLessAdpDesc=String.Empty;
+			string wlanGuid=String.Empty;
 			string guidstring = String.Empty;
 			IP_ADAPTER_INFO currAdapterInfo;
 
 			// This method gets the wlan interface guid
-			int lWlanRetval = getWLANinterface(out wiresLessAdpDesc);
+			int lWlanRetval = getWLANinterface(out wlanGuid);
 			
 			// The first call has room for one adapter. With more adapters the call returns 111 and
 			// writes the required size into dwOutBufLen.
@@ -677,10 +677,10 @@ namespace MMInetInteropDll
 							{
 								// This is added because, some virtual interface e.g. VMware or net meeting shared adapter is also sometime treated as MIB_IF_TYPE_ETHERNET
 								// This makes sure we match WLAN adapter guid with adapter guid of manged api enumeration and accordingly set the architecture.
-								if(lWlanRetval!=1 &&!string.IsNullOrEmpty(wiresLessAdpDesc))
+								if(lWlanRetval!=1 &&!string.IsNullOrEmpty(wlanGuid))
 								{
 									string adapdesc = currAdapterInfo.AdapterName;
-									guidstring = wiresLessAdpDesc.Substring(0,adapdesc.Length);
+									guidstring = wlanGuid.Substring(0,adapdesc.Length);
 									if(String.Compare(guidstring, currAdapterInfo.AdapterName,true)==0)
 									{
 										wireLessCard = r;
