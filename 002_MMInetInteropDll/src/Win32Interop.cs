@@ -717,8 +717,6 @@ namespace MMInetInteropDll
 		/// wireless 0.0.0.0 entry with higher value than ethernet 
 		/// 0.0.0.0 entry in path routing table.
 		///
-		///  A part of deliverable 
-		///  Connectivity.Internet.Wlan.UnManaged.MMInetWlan Api Set internet wireless
 		///  This method is invoked when consumer calls Api to reset the internet to wireless. 
 		/// </summary>
 		/// <returns></returns>
@@ -844,8 +842,6 @@ namespace MMInetInteropDll
 		/// 0.0.0.0 entry in path routing table.
 		///
 		///  This is used when user calls Api to reset the internet to Ethernet. 
-		///  A part of deliverable 
-		///  Connectivity.Internet.Wlan.UnManaged.MMInetWlan Api Set Internet Wlan
 		/// </summary>
 		/// <returns></returns>
 		public static int setEthernetInternet()
