@@ -533,7 +533,7 @@ namespace MMInetInteropDll
 			// value.
 			WlanGuidVal = string.Empty;
 			lreturn = WlanOpenHandle(ClientVersion,IntPtr.Zero,out NegotiatedVersion,out ClientHandle);
-			if(lreturn!=0) 
+			if(lreturn!=ERROR_SUCCESS) 
 			{
 				Console.WriteLine("MMInetInteropDll::getWLANinterface :-WlanOpenHandle failed with error: {0}\n", lreturn);
 				lError =1;
@@ -545,7 +545,7 @@ namespace MMInetInteropDll
 
 				// The list is mapped only once the result is checked. The free below runs whenever a
 				// list pointer came back.
-				if(lreturn !=0)
+				if(lreturn !=ERROR_SUCCESS)
 				{
 					Console.WriteLine("MMInetInteropDll::getWLANinterface :-WlanEnumInterfaces failed with error: {0}\n", lreturn);
 					lError =1;
@@ -623,7 +623,7 @@ namespace MMInetInteropDll
 				// larger block.
 				adapterInfo = Marshal.ReAllocHGlobal(adapterInfo,new System.IntPtr(dwOutBufLen));
 				lRetval = GetAdaptersInfo(adapterInfo, ref dwOutBufLen);
-				if(lRetval!=0)
+				if(lRetval!=ERROR_SUCCESS)
 				{
 					Console.WriteLine("MMInetInteropDll::getWirelessEthernetInfo :-Unable to allocate memory for adapter information.");
 					Marshal.FreeHGlobal(adapterInfo);
@@ -631,7 +631,7 @@ namespace MMInetInteropDll
 				}
 			}
 
-			if(lRetval==0)
+			if(lRetval==ERROR_SUCCESS)
 			{
 
 				IntPtr ptr = adapterInfo;
@@ -726,7 +726,7 @@ namespace MMInetInteropDll
 			IPFORWARDROW[] IPv4Rows = new IPFORWARDROW[0];
 			lresult = getDestZeroRowforIpv4(ref IPv4Rows);
 			// A nonzero result from the table read is returned as is.
-			if(lresult==0)
+			if(lresult==ERROR_SUCCESS)
 			{
 				// This implies there is no route entry with 0.xxx.xxx.xxx
 				if(IPv4Rows!=null && IPv4Rows.Length<=0)
@@ -744,7 +744,7 @@ namespace MMInetInteropDll
 				IPFORWARDROW WireLessCard = new IPFORWARDROW();
 				// This method does the matching of route table entries with LAN and WLAN adapters
 				lresult = getWirelessEthernetInfo(ref IPv4Rows,ref EthernetCard,ref WireLessCard);
-				if(lresult == 0)
+				if(lresult == ERROR_SUCCESS)
 				{   
 					// Both metrics are set to 50 even when only one is below it, so a low metric
 					// never keeps its relative order.
@@ -800,7 +800,7 @@ namespace MMInetInteropDll
 						//Set new metric value for ethernet card
 						//
 						lresult = SetIpForwardEntry(IpfrowPtrEth);
-						if(0!=lresult)
+						if(ERROR_SUCCESS!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setWireLessInternet :- Unable to change route metric for ethernet card (SetIpForwardEntry failed)\n.");
 							Marshal.FreeHGlobal(IpfrowPtrEth);
@@ -819,7 +819,7 @@ namespace MMInetInteropDll
 						//Set new metric value for wireless  card
 						//
 						lresult = SetIpForwardEntry(IpfrowPtrWLAN);
-						if(0!=lresult)
+						if(ERROR_SUCCESS!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setWireLessInternet :- Unable to change route metric for wireless card\n.");
 							Marshal.FreeHGlobal(IpfrowPtrWLAN);
@@ -848,7 +848,7 @@ namespace MMInetInteropDll
 		{
 			int lresult=0;
 			IPFORWARDROW[] IPv4Rows = new IPFORWARDROW[0];
-			if((lresult = getDestZeroRowforIpv4(ref IPv4Rows))== 0)
+			if((lresult = getDestZeroRowforIpv4(ref IPv4Rows))== ERROR_SUCCESS)
 			{
 				// This implies there is no route entry with 0.xxx.xxx.xxx
 				if(IPv4Rows.Length<=0)
@@ -865,7 +865,7 @@ namespace MMInetInteropDll
 				IPFORWARDROW EthernetCard = new IPFORWARDROW();
 				IPFORWARDROW WireLessCard = new IPFORWARDROW();
 				// This method does the matching of route table entries with LAN and WLAN adapters
-				if((lresult = getWirelessEthernetInfo(ref IPv4Rows,ref EthernetCard,ref WireLessCard))==0)
+				if((lresult = getWirelessEthernetInfo(ref IPv4Rows,ref EthernetCard,ref WireLessCard))==ERROR_SUCCESS)
 				{
 					// Same rule as the wireless path: both metrics become 50 if either is below
 					// 50.
@@ -916,7 +916,7 @@ namespace MMInetInteropDll
 						//Set new metric value for ethernet card
 						//
 						lresult = SetIpForwardEntry(IpfrowPtrEth);
-						if(0!=lresult)
+						if(ERROR_SUCCESS!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setEthernetInternet :- Unable to change route metric for ethernet card\n.");
 							Marshal.FreeHGlobal(IpfrowPtrEth);
@@ -935,7 +935,7 @@ namespace MMInetInteropDll
 						//Set new metric value for wireless  card
 						//
 						lresult = SetIpForwardEntry(IpfrowPtrWLAN);
-						if(0!=lresult)
+						if(ERROR_SUCCESS!=lresult)
 						{
 							Console.WriteLine("MMInetInteropDll::setEthernetInternet :- Unable to change route metric for wireless card\n.");
 							Marshal.FreeHGlobal(IpfrowPtrWLAN);
@@ -966,7 +966,7 @@ namespace MMInetInteropDll
 		{
 			int lresult=0;
 			IPFORWARDROW[] IPv4ForwardCol = new IPFORWARDROW[0];
-			if((lresult = getDestZeroRowforIpv4(ref IPv4ForwardCol))== 0)
+			if((lresult = getDestZeroRowforIpv4(ref IPv4ForwardCol))== ERROR_SUCCESS)
 			{
 
 				// Fewer than two routes returns ERROR_GEN_FAILURE and leaves both refs unchanged.
@@ -984,7 +984,7 @@ namespace MMInetInteropDll
 				IPFORWARDROW EthernetCard = new IPFORWARDROW();
 				IPFORWARDROW WireLessCard = new IPFORWARDROW();
 				// This method does the matching of route table entries with LAN and WLAN adapters
-				if((lresult = getWirelessEthernetInfo(ref IPv4ForwardCol,ref EthernetCard,ref WireLessCard))==0)
+				if((lresult = getWirelessEthernetInfo(ref IPv4ForwardCol,ref EthernetCard,ref WireLessCard))==ERROR_SUCCESS)
 				{
 					ethernetMetricValue = EthernetCard.dwForwardMetric1;
 					wirelessMetricValue = WireLessCard.dwForwardMetric1;
@@ -1005,7 +1005,7 @@ namespace MMInetInteropDll
 		{
 			int lresult=0;
 			IPFORWARDROW[] IPv4ForwardCol = new IPFORWARDROW[0];
-			if((lresult = getDestZeroRowforIpv4(ref IPv4ForwardCol))== 0)
+			if((lresult = getDestZeroRowforIpv4(ref IPv4ForwardCol))== ERROR_SUCCESS)
 			{
 				if(IPv4ForwardCol!=null && IPv4ForwardCol.Length<=0)
 				{
@@ -1021,7 +1021,7 @@ namespace MMInetInteropDll
 				IPFORWARDROW EthernetCard = new IPFORWARDROW();
 				IPFORWARDROW WireLessCard = new IPFORWARDROW();
 				// This method does the matching of route table entries with LAN and WLAN adapters
-				if((lresult = getWirelessEthernetInfo(ref IPv4ForwardCol,ref EthernetCard,ref WireLessCard))==0)
+				if((lresult = getWirelessEthernetInfo(ref IPv4ForwardCol,ref EthernetCard,ref WireLessCard))==ERROR_SUCCESS)
 				{
 					// Only Metric1 is replaced. The other fields of the row identify the route
 					// being updated.
@@ -1035,7 +1035,7 @@ namespace MMInetInteropDll
 					// Each native row is freed right after its SetIpForwardEntry call, whether or
 					// not the call succeeded.
 					Marshal.FreeHGlobal(IpfrowPtrWLAN);
-					if(0!=lresult)
+					if(ERROR_SUCCESS!=lresult)
 					{
 						Console.WriteLine("MMInetInteropDll::setDefaultMatricValue :- Unable to set default route metric for wireless card.");
 						return lresult;
@@ -1046,7 +1046,7 @@ namespace MMInetInteropDll
 					Marshal.StructureToPtr(EthernetCard,IpfrowPtrEth,true);
 					lresult = SetIpForwardEntry(IpfrowPtrEth);
 					Marshal.FreeHGlobal(IpfrowPtrEth);
-					if(0!=lresult)
+					if(ERROR_SUCCESS!=lresult)
 					{
 						Console.WriteLine("MMInetInteropDll::setDefaultMatricValue :- Unable to set default route metric for ethernet card.");
 					} 
