@@ -8,8 +8,8 @@ Imports MMInetInteropDll
 Public Class NetSelector
 
     Private metricWls, metricEth As Integer
-    Private inetAloha As New MMInetInteropDll.MMInetInternet
-    Private b_HasChange As Boolean
+    Private inetMetrics As New MMInetInteropDll.MMInetInternet
+    Private b_UsingWireless As Boolean
     Private b_Usable As Boolean = False
     Private defMetricWls, defMetricEth As Integer
 
@@ -21,20 +21,20 @@ Public Class NetSelector
 
     Public ReadOnly Property usingWireless() As Boolean
         Get
-            Return b_HasChange
+            Return b_UsingWireless
         End Get
     End Property
 
     Public Sub New()
 
-        b_HasChange = False
-        startMagic()
+        b_UsingWireless = False
+        checkAdapters()
 
     End Sub
 
     Public Function reCheck() As Boolean
 
-        startMagic()
+        checkAdapters()
         Return b_Usable
 
     End Function
@@ -43,7 +43,7 @@ Public Class NetSelector
     ''' b_Usable is only ever set to True here, so a later scan without both adapters does not clear
     ''' it.
     ''' </summary>
-    Private Sub startMagic()
+    Private Sub checkAdapters()
 
         ' Get NICs on PC
         '
@@ -91,21 +91,21 @@ Public Class NetSelector
 
             ' Need to gather the metric first.
             '
-            Dim retMetric As Integer = inetAloha.GetDefaultMetricValue(metricEth, metricWls)
+            inetMetrics.GetDefaultMetricValue(metricEth, metricWls)
             defMetricEth = metricEth
             defMetricWls = metricWls
 
             ' By default use the wireless interface.
             '
-            Dim didSelect As Boolean = selectWirelessNet(True)
+            selectWirelessNet(True)
 
         End If
 
     End Sub
 
     ''' <summary>
-    ''' A return code below 1 counts as success. b_HasChange records the last successful choice, so
-    ''' usingWireless reflects what was requested rather than live traffic.
+    ''' A return code below 1 counts as success. b_UsingWireless records the last successful choice,
+    ''' so usingWireless reflects what was requested rather than live traffic.
     ''' </summary>
     Public Function selectWirelessNet(ByVal useWireless As Boolean) As Boolean
 
@@ -113,19 +113,15 @@ Public Class NetSelector
 
         If Not b_Usable Then Return bSuccess
 
-        Dim needsChange As Boolean
-
         If useWireless Then
-            retc = inetAloha.SetWireLessInternet()
-            needsChange = True
+            retc = inetMetrics.SetWireLessInternet()
         Else
-            retc = inetAloha.SetEthernetInternet()
-            needsChange = False
+            retc = inetMetrics.SetEthernetInternet()
         End If
 
         If retc < 1 Then
             bSuccess = True
-            b_HasChange = needsChange
+            b_UsingWireless = useWireless
         End If
 
         Return bSuccess
@@ -137,13 +133,9 @@ Public Class NetSelector
     ''' </summary>
     Public Sub backToNormal()
 
-        If Not b_HasChange Then Return
+        If Not b_UsingWireless Then Return
 
-        Dim retc As Integer
-        retc = inetAloha.SetDefaultMetricValue(defMetricEth, defMetricWls)
-
-        If retc > 0 Then
-        End If
+        inetMetrics.SetDefaultMetricValue(defMetricEth, defMetricWls)
 
     End Sub
 
