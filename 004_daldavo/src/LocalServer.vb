@@ -93,8 +93,6 @@ Public Class LocalServer
 
 
     Public Sub New(ByVal port As Integer)
-        Dim useReportThread As Boolean = False
-
         ' Ports of 1024 or below are ignored and the default 8888 is kept.
         If port > 1024 Then portNo = port
         ipAuto = 1
@@ -256,7 +254,7 @@ Public Class LocalServer
     ''' InvalidOperationException.
     ''' </summary>
     Public Sub monitor()
-        Dim crunt As Integer = 0
+        Dim passCount As Integer = 0
         Dim clientItem As ClientHandle
         Dim emsg As String
         Dim cid As String
@@ -296,12 +294,12 @@ Public Class LocalServer
                 RaiseEvent localServStatus(emsg)
             End If
 
-            crunt += 1
+            passCount += 1
             ' Every 15 passes, roughly 1.5 seconds, clients that have not caught up are sent the
             ' history.
-            If (crunt Mod 15 = 0) Then
+            If (passCount Mod 15 = 0) Then
                 histLoader()
-                crunt = 0
+                passCount = 0
             End If
 
             Thread.Sleep(100)
@@ -358,7 +356,7 @@ Public Class LocalServer
     ''' history so late joiners receive it through histLoader.
     ''' </summary>
     Public Sub distrib(ByVal stuff As Byte())
-        Dim data As Byte() = bitFiddler_enc(stuff)
+        Dim data As Byte() = latin1ToUtf8(stuff)
         Dim clientItem As ClientHandle
 
         For Each clientItem In clientSnapshot()
@@ -381,8 +379,8 @@ Public Class LocalServer
     ''' </summary>
     Public Sub clearText()
         Dim clientItem As ClientHandle
-        Dim fakeStuff As String = "[ReSeT]"
-        Dim data As Byte() = Encoding.ASCII.GetBytes(fakeStuff)
+        Dim resetMarker As String = "[ReSeT]"
+        Dim data As Byte() = Encoding.ASCII.GetBytes(resetMarker)
 
         hstBuf.Clear()
         initStenoID()
@@ -477,12 +475,12 @@ Public Class LocalServer
     End Sub
 
     Private Function showIPList() As String
-        Dim clientItem As IPAddress
+        Dim addr As IPAddress
         Dim stringIP As String
         Dim theList As String = ""
 
-        For Each clientItem In ipAddressList
-            stringIP = clientItem.ToString
+        For Each addr In ipAddressList
+            stringIP = addr.ToString
             If theList.Length > 1 Then theList += ","
             theList += stringIP
         Next
@@ -491,7 +489,7 @@ Public Class LocalServer
 
     Public Function selectLocalIP(ByVal prefer As String) As Boolean
         Dim retVal As Boolean = False
-        Dim clientItem As IPAddress
+        Dim addr As IPAddress
         Dim stringIP As String
         Dim sStatus As String
 
@@ -501,10 +499,10 @@ Public Class LocalServer
             myIP = getDefaultIP()
             retVal = True
         Else
-            For Each clientItem In ipAddressList
-                stringIP = clientItem.ToString
+            For Each addr In ipAddressList
+                stringIP = addr.ToString
                 If stringIP = prefer Then
-                    myIPAddress = clientItem
+                    myIPAddress = addr
                     myIP = stringIP
                     ipAuto = 0
                     retVal = True
@@ -528,34 +526,34 @@ Public Class LocalServer
         Dim pickAddr As IPAddress = myIPAddress
         Dim defaultIP As String = ""
         Dim defaultType As Integer = 0
-        Dim cnstrt As String = "10.10.10"
-        Dim cnstra As String = "00.00.00"
-        Dim clientItem2 As IPAddress
+        Dim routerPrefix As String = "10.10.10"
+        Dim ownPrefix As String = "00.00.00"
+        Dim addr As IPAddress
 
-        If ipAuto < 1 Then cnstra = myIP.Substring(0, 8)
+        If ipAuto < 1 Then ownPrefix = myIP.Substring(0, 8)
         If ipAuto > 0 Then
-            For Each clientItem2 In ipAddressList
-                testIP = clientItem2.ToString
-                If testIP.Substring(0, 8) = cnstrt Then
-                    pickAddr = clientItem2
+            For Each addr In ipAddressList
+                testIP = addr.ToString
+                If testIP.Substring(0, 8) = routerPrefix Then
+                    pickAddr = addr
                     defaultIP = testIP
                 ElseIf defaultIP.Length < 1 Then
-                    pickAddr = clientItem2
+                    pickAddr = addr
                     defaultIP = testIP
                 End If
             Next
         Else
-            For Each clientItem2 In ipAddressList
-                testIP = clientItem2.ToString
-                If testIP.Substring(0, 8) = cnstra Then
-                    pickAddr = clientItem2
+            For Each addr In ipAddressList
+                testIP = addr.ToString
+                If testIP.Substring(0, 8) = ownPrefix Then
+                    pickAddr = addr
                     defaultIP = testIP
                     defaultType = 1
-                ElseIf testIP.Substring(0, 8) = cnstrt And defaultType < 1 Then
-                    pickAddr = clientItem2
+                ElseIf testIP.Substring(0, 8) = routerPrefix And defaultType < 1 Then
+                    pickAddr = addr
                     defaultIP = testIP
                 ElseIf defaultIP.Length < 1 Then
-                    pickAddr = clientItem2
+                    pickAddr = addr
                     defaultIP = testIP
                 End If
             Next
@@ -575,7 +573,7 @@ Public Class LocalServer
     ''' 0x3F). For example 0xE9 gives 0xC3 0xA9. Bytes below 128 pass through unchanged, and the
     ''' output is at most twice the input length.
     ''' </summary>
-    Private Function bitFiddler_enc(ByVal data As Byte()) As Byte()
+    Private Function latin1ToUtf8(ByVal data As Byte()) As Byte()
         Dim nB As Byte
         Dim nBs As Byte
         Dim gtBytes As New List(Of Byte)
@@ -619,7 +617,6 @@ Public Class LocalServer
         Dim arrByte As Byte()
         Dim arrHash As Byte()
         Dim sb As StringBuilder
-        Dim retStr As String
         Dim i As Integer
         Dim md As New System.Security.Cryptography.MD5CryptoServiceProvider
 
@@ -629,10 +626,7 @@ Public Class LocalServer
         For i = 0 To arrHash.Length - 1
             sb.Append(arrHash(i).ToString("x2"))
         Next
-        retStr = sb.ToString
-
-
-        Return retStr
+        Return sb.ToString
     End Function
 
     ''' <summary>
@@ -645,15 +639,15 @@ Public Class LocalServer
         If usageRpt.simulcon < 1 Then Return
         Dim failName As String = AppDomain.CurrentDomain.BaseDirectory
         failName = failName & "LocalServ-" & usageRpt.usageid & ".log"
-        Dim stoMe As String
+        Dim summaryXml As String
         Dim postData As String
         Dim rptRet As String
 
         usageRpt.dataIn = btsIn
         usageRpt.dataOut = btsOut
-        stoMe = usageRpt.dumpXML
+        summaryXml = usageRpt.dumpXML
 
-        postData = "data=" + Uri.EscapeDataString(stoMe)
+        postData = "data=" + Uri.EscapeDataString(summaryXml)
 
         rptRet = submitToWeb(postData)
         ' Only an exact "OK" body counts as delivered here, while resending accepts any letter
@@ -661,7 +655,7 @@ Public Class LocalServer
         If rptRet <> "OK" Then
             Try
                 Dim stor As New FileStream(failName, FileMode.Create, FileAccess.Write)
-                Dim db As Byte() = Encoding.UTF8.GetBytes(stoMe)
+                Dim db As Byte() = Encoding.UTF8.GetBytes(summaryXml)
                 stor.Write(db, 0, db.Length)
                 stor.Close()
             Catch ex As Exception
