@@ -122,8 +122,8 @@ Public Class ClientHandle
 
     Public Sub loadHistory(ByVal data() As Byte)
         Dim hand_preface As String
-        Dim zd() As Byte
-        Dim zb As Byte
+        Dim prefaceBytes() As Byte
+        Dim b As Byte
 
         If clientAuth = False Then
             Exit Sub
@@ -138,9 +138,9 @@ Public Class ClientHandle
 
         hand_preface += "<" + servRef.stenoProtocol + ">"
 
-        zd = System.Text.Encoding.UTF8.GetBytes(hand_preface)
+        prefaceBytes = System.Text.Encoding.UTF8.GetBytes(hand_preface)
         Try
-            nStream.Write(zd, 0, zd.Length)
+            nStream.Write(prefaceBytes, 0, prefaceBytes.Length)
             nStream.Flush()
         Catch ex As Exception
             Me.stopClient()
@@ -149,13 +149,13 @@ Public Class ClientHandle
         End Try
 
         If data.Length > 0 Then
-            Dim zthr As Thread
+            Dim historyThread As Thread
 
-            For Each zb In data
-                myHistory.Add(zb)
+            For Each b In data
+                myHistory.Add(b)
             Next
-            zthr = New Thread(AddressOf notify)
-            zthr.Start()
+            historyThread = New Thread(AddressOf notify)
+            historyThread.Start()
         Else
             loading = False
         End If
@@ -195,7 +195,7 @@ Public Class ClientHandle
     Private Sub notify()
         Dim bytesToSend() As Byte
         Dim b_hasMore As Boolean
-        Dim zd2() As Byte
+        Dim chunk() As Byte
         Dim cyc_len As Integer
 
         cyc_len = 1024
@@ -212,8 +212,8 @@ Public Class ClientHandle
                     b_hasMore = True
                 End If
 
-                zd2 = myHistory.GetRange(0, cyc_len).ToArray()
-                nStream.Write(zd2, 0, zd2.Length)
+                chunk = myHistory.GetRange(0, cyc_len).ToArray()
+                nStream.Write(chunk, 0, chunk.Length)
                 nStream.Flush()
                 System.Threading.Thread.Sleep(50)
                 myHistory.RemoveRange(0, cyc_len)
@@ -238,8 +238,8 @@ Public Class ClientHandle
                             cyc_len = hBuffer.Count
                         End If
 
-                        zd2 = hBuffer.GetRange(0, cyc_len).ToArray()
-                        nStream.Write(zd2, 0, zd2.Length)
+                        chunk = hBuffer.GetRange(0, cyc_len).ToArray()
+                        nStream.Write(chunk, 0, chunk.Length)
                         nStream.Flush()
                         System.Threading.Thread.Sleep(50)
                         hBuffer.RemoveRange(0, cyc_len)
@@ -281,7 +281,7 @@ Public Class ClientHandle
 
     Private Sub doChat()
         ' This method is executed in a new thread for each client
-        Dim recievedBytes As Int32    ' Holds the number of bytes incoming to read
+        Dim receivedBytes As Int32    ' Holds the number of bytes incoming to read
         Dim infoBuffer(clientSocket.ReceiveBufferSize) As Byte ' Buffer holding the incoming data
         Dim strReceivedData As String ' Holds the incoming data converted to string
         Dim strMessage As String      ' Holds the message informing the parent of network status
@@ -292,7 +292,7 @@ Public Class ClientHandle
         Dim infoStart As Integer
         Dim clInfoSt As Integer
         Dim infoEnd As Integer
-        Dim mySI As Integer
+        Dim markupIdx As Integer
 
         ' Keep the worker thread alive while the client is connected, for each client
         While gotClient
@@ -300,10 +300,10 @@ Public Class ClientHandle
             ' Used to detect errors
             Try
                 ' Read the incoming data 
-                recievedBytes = nStream.Read(infoBuffer, 0, clientSocket.ReceiveBufferSize)
+                receivedBytes = nStream.Read(infoBuffer, 0, clientSocket.ReceiveBufferSize)
 
                 ' Convert the incoming data to string
-                strReceivedData = System.Text.Encoding.ASCII.GetString(infoBuffer, 0, recievedBytes)
+                strReceivedData = System.Text.Encoding.ASCII.GetString(infoBuffer, 0, receivedBytes)
                 clInfoSt = strReceivedData.IndexOf("ClientInfo")
 
                 If strReceivedData.IndexOf("policy-file-req") > -1 Then
@@ -315,14 +315,14 @@ Public Class ClientHandle
                     clientSocket.Close()
                 ElseIf strReceivedData.IndexOf("pass_") > -1 Then
                     testPass = "pass_" + servRef.password
-                    mySI = strReceivedData.IndexOf("<MARKUP_")
-                    If mySI < 0 Then
-                        mySI = strReceivedData.IndexOf(ControlChars.NullChar)
+                    markupIdx = strReceivedData.IndexOf("<MARKUP_")
+                    If markupIdx < 0 Then
+                        markupIdx = strReceivedData.IndexOf(ControlChars.NullChar)
                         hasPass = strReceivedData.Replace(ControlChars.NullChar, " ")
                         strMessage = hasPass.Trim
                     Else
                         sendSession = True
-                        strMessage = strReceivedData.Substring(0, mySI)
+                        strMessage = strReceivedData.Substring(0, markupIdx)
                     End If
 
                     If strMessage = testPass Then
@@ -400,22 +400,12 @@ Public Class ClientHandle
 	End Sub
 
     Private Function stamp() As String
-        Dim myNow As DateTime
-        Dim bw As String
-
-        myNow = DateTime.Now
-        bw = myNow.ToString("yyyy-MM-dd HH:mm:ss zzz")
-
-        Return bw
+        Return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss zzz")
     End Function
 
 	' Used to generate an Id for each client
     Public Function uniqid() As String
-        Dim strID As String
-
-        strID = DateTime.Now.ToString("o").GetHashCode.ToString("x")
-
-        Return strID
+        Return DateTime.Now.ToString("o").GetHashCode.ToString("x")
     End Function
 
 #End Region
