@@ -51,11 +51,11 @@ Public Class ComPortMgr
 		vportPref = 21
 		defComPort = ""
 	End Sub
-	Public Function getPortList(ByVal ps_portType As portSide) As String
+	Public Function getPortList(ByVal side As portSide) As String
 		Dim sBuilder As New System.Text.StringBuilder()
-		Dim zbundleName, side, zportNames As Object
-		Dim pltArr(), bndltArr() As String
-		Dim bPortFound, bBndlFound As Integer
+		Dim bundleNames, portNames As Object
+		Dim portArr(), bundleArr() As String
+		Dim portIdx, bundleIdx As Integer
 		Dim s_result As String
 
         s_result = ""
@@ -64,31 +64,30 @@ Public Class ComPortMgr
 			Return s_result
 		End If
 
-		zbundleName = 0
-		side = 0
-		zportNames = 0
-		bndltArr = Nothing
+		bundleNames = 0
+		portNames = 0
+		bundleArr = Nothing
 
-		If GetBundlesNames(zbundleName) Then
-			If IsArray(zbundleName) Then
-				bndltArr = zbundleName
-                bBndlFound = Array.IndexOf(bndltArr, "LiveCloud COM Ports")
-				If bBndlFound > -1 Then
-					Dim fndBundle As String = Convert.ToString(bndltArr(bBndlFound))
+		If GetBundlesNames(bundleNames) Then
+			If IsArray(bundleNames) Then
+				bundleArr = bundleNames
+                bundleIdx = Array.IndexOf(bundleArr, "LiveCloud COM Ports")
+				If bundleIdx > -1 Then
+					Dim fndBundle As String = bundleArr(bundleIdx)
 
-					If GetPortsNamesByBundleAndSide(CObj(fndBundle), ps_portType, zportNames) Then
-						If IsArray(zportNames) Then
-							pltArr = zportNames
-							For bPortFound = 0 To pltArr.Length - 1
+					If GetPortsNamesByBundleAndSide(CObj(fndBundle), side, portNames) Then
+						If IsArray(portNames) Then
+							portArr = portNames
+							For portIdx = 0 To portArr.Length - 1
 								If defComPort.Length < 1 Then
-									defComPort = pltArr(bPortFound)
+									defComPort = portArr(portIdx)
 								End If
 
 								If sBuilder.Length > 1 Then
 									sBuilder.Append(",")
 								End If
 
-								sBuilder.Append(pltArr(bPortFound))
+								sBuilder.Append(portArr(portIdx))
 							Next
 						End If
 					Else
@@ -162,8 +161,6 @@ Public Class ComPortMgr
 		End If
 	End Sub
 	Public Sub stopComPort()
-		Dim sd_ok As Boolean = True
-
         comm.Close()
 		RaiseEvent portMethodResult("PortClosed#")
 	End Sub
@@ -237,9 +234,6 @@ Public Class ComPortMgr
 		inputLog = New FileStream(logName, FileMode.Create, FileAccess.Write)
 	End Sub
 	Private Function compareFileDate(f1 As FileInfo, f2 As FileInfo) As Integer
-        Dim returnVal As Integer = 0
-
-        returnVal = f1.LastWriteTime.CompareTo(f2.LastWriteTime)
-		Return returnVal
+		Return f1.LastWriteTime.CompareTo(f2.LastWriteTime)
 	End Function
 End Class
