@@ -64,8 +64,6 @@ Module Program
 
         cnxnMgr = New NetSelector
 
-        Dim rootPath As String = System.AppDomain.CurrentDomain.BaseDirectory
-
         stenoProtocol = configMgr.protocol
         depoServer.stenoProtocol = stenoProtocol
 
@@ -122,9 +120,7 @@ Module Program
 
     Private Function compareFileDate(ByVal f1 As FileInfo, ByVal f2 As FileInfo) As Integer
 
-        Dim outcome As Integer = 0
-        outcome = f1.LastWriteTime.CompareTo(f2.LastWriteTime)
-        Return outcome
+        Return f1.LastWriteTime.CompareTo(f2.LastWriteTime)
 
     End Function
 
@@ -263,8 +259,7 @@ Module Program
             depoServer.clearRemoteSteno()
         End If
 
-        Dim retmsg As String = "ClearSteno-Success"
-        Return retmsg
+        Return "ClearSteno-Success"
 
     End Function
 
@@ -604,7 +599,7 @@ Module Program
 
         If File.Exists(updateModule) Then
             Try
-                Dim started As Process = Process.Start(updateModule, arg)
+                Process.Start(updateModule, arg)
                 Dim upWatcher As Thread
                 upWatcher = New Thread(AddressOf checkUpdateProcess)
                 upWatcher.Start()
@@ -684,9 +679,9 @@ Module Program
     ''' Logging happens before distribution, and log failures are swallowed so the relay still runs.
     ''' Local viewers get data only when licensed, remote viewers always.
     ''' </summary>
-    Public Sub bufferedWrite(ByVal bbb() As Byte)
+    Public Sub bufferedWrite(ByVal stenoBytes() As Byte)
 
-        Dim bufsz As Integer = bbb.Length
+        Dim bufsz As Integer = stenoBytes.Length
         If bufsz < 1 Then Return
 
         btsIn += bufsz
@@ -695,22 +690,22 @@ Module Program
         ' This guarantees that I get a Jury record in all cases.
         '
         Try
-            inputLog.Write(bbb, 0, bbb.Length)
+            inputLog.Write(stenoBytes, 0, stenoBytes.Length)
         Catch ex As Exception
 
         End Try
 
         If licenseStatus Then
-            localSrv.distrib(bbb)
+            localSrv.distrib(stenoBytes)
         End If
-        depoServer.sendRemoteSteno(bbb)
+        depoServer.sendRemoteSteno(stenoBytes)
 
     End Sub
 
     ''' <summary>
     ''' Leaves a single daldavo process, so only one instance holds port 8181.
     ''' </summary>
-    Public Sub whatOtherProc()
+    Public Sub killOtherInstances()
 
         Dim selfId As Integer = Process.GetCurrentProcess.Id, proc As Process
 
@@ -912,8 +907,8 @@ Module Program
     ''' because initParts queues messages.
     ''' </summary>
     Sub Main()
-        whatOtherProc()
-        Dim sendThread As Thread, userInput As String = "", returnMsg As String = ""
+        killOtherInstances()
+        Dim sendThread As Thread, userInput As String = ""
 
         running = True
         ' Events, the check-in and the update watcher add from their own threads.
@@ -946,7 +941,7 @@ Module Program
             End Try
         End While
 
-        Dim dsc As Boolean = DisconnectFromService()
+        DisconnectFromService()
 
         If Not localSrv Is Nothing Then
             localSrv.servStop()

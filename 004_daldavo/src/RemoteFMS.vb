@@ -151,14 +151,14 @@ Public Class RemoteFMS
         remoteConnection.Close()
     End Sub
 
-    Public Sub sendRemoteSteno(ByVal bbb() As Byte)
-        byteCount += bbb.Length
-        myFifo.Enqueue(bbb.Length)
-        undelivered.AddRange(bbb)
+    Public Sub sendRemoteSteno(ByVal stenoBytes() As Byte)
+        byteCount += stenoBytes.Length
+        myFifo.Enqueue(stenoBytes.Length)
+        undelivered.AddRange(stenoBytes)
         If remoteConnection Is Nothing Then Exit Sub
         Try
             If remoteConnection.Connected Then
-                remoteConnection.Call(Of Object)(rcmd, rspSteno, bbb)
+                remoteConnection.Call(Of Object)(rcmd, rspSteno, stenoBytes)
             End If
         Catch ex As System.Exception
 
