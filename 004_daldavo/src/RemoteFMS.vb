@@ -101,7 +101,7 @@ Public Class RemoteFMS
             Return True
         End If
         dskey = depoKey
-        Dim isvalud As Boolean = False
+        Dim isValid As Boolean = False
         Try
             connInfo = smgr.smgrConnectInfo(dskey)
             If connInfo.dsKey Is Nothing Then
@@ -111,16 +111,16 @@ Public Class RemoteFMS
             End If
             username = user
             dskey = depoKey
-            isvalud = True
+            isValid = True
         Catch ex As System.Exception
             dskey = ""
             statusMsg = "Unable to validate key. Please check your network connection."
             Throw New ApplicationException("No network, unable to validate.")
         End Try
-        If Not isvalud Then
+        If Not isValid Then
             RaiseEvent remoteConnStatus(statusMsg)
         End If
-        Return isvalud
+        Return isValid
     End Function
 
     Public Sub connectionStart()
@@ -230,8 +230,8 @@ Public Class RemoteFMS
         Dim allusersDic As Dictionary(Of String, Object) = CType(allusers, Dictionary(Of String, Object))
         allUsersList.Clear()
         For Each kvp As KeyValuePair(Of String, Object) In allusersDic
-            Dim guesterDic As Dictionary(Of String, Object) = CType(kvp.Value, Dictionary(Of String, Object))
-            If Not guesterDic.ContainsKey("ClientType") Then Continue For
+            Dim guestDic As Dictionary(Of String, Object) = CType(kvp.Value, Dictionary(Of String, Object))
+            If Not guestDic.ContainsKey("ClientType") Then Continue For
             Dim thisguest As New RemoteGuestInfo(kvp.Key)
             thisguest.populate(kvp.Value)
             allUsersList.Add(thisguest)
@@ -263,7 +263,6 @@ Public Class RemoteFMS
             Dim resobj As Dictionary(Of String, Object) = CType(res, Dictionary(Of String, Object))
             Dim groupnam As String = ""
             Dim bx As System.Text.StringBuilder = New System.Text.StringBuilder
-            Dim cnt As Int32 = 0
             bx.Append("<?xml version=""1.0""?>" & "<Clients>" & vbNewLine)
             For Each kvp As KeyValuePair(Of String, Object) In resobj
                 Dim eachuser As Dictionary(Of String, Object) = CType(kvp.Value, Dictionary(Of String, Object))
@@ -273,7 +272,6 @@ Public Class RemoteFMS
                     thisguest.populate(eachuser)
                     bx.Append(thisguest.xmldump & vbNewLine)
                 End If
-                cnt += 1
             Next
             bx.Append("</Clients>")
             Dim x As String = "RecentRemoteUsers-" & bx.ToString
@@ -334,25 +332,22 @@ Public Class RemoteFMS
     End Sub
 
     Private Sub statusHandler(ByVal sender As Object, ByVal evt As FluorineFx.Net.NetStatusEventArgs)
-        Dim statlevel As String = CType(evt.Info, Dictionary(Of String, Object))("level").ToString
-        Dim statcode As String = CType(evt.Info, Dictionary(Of String, Object))("code").ToString
-        Dim statdesc As String = CType(evt.Info, Dictionary(Of String, Object))("description").ToString
+        Dim statlevel As String = evt.Info("level").ToString
+        Dim statcode As String = evt.Info("code").ToString
+        Dim statdesc As String = evt.Info("description").ToString
         Dim logmsg As String, actionmsg As String
-        Dim obarr(0) As Object
 
         If bconnProc Then bconnProc = False
         If statcode = "NetConnection.Connect.Rejected" Then
             Dim rejbx As New System.Text.StringBuilder("Unable to connect. ")
-            If CType(evt.Info, Dictionary(Of String, Object)).ContainsKey("application") Then
+            If evt.Info.ContainsKey("application") Then
                 Dim appmsg As Dictionary(Of String, Object) = _
-                    CType(CType(evt.Info, Dictionary(Of String, Object))("application"), Dictionary(Of String, Object))
+                    CType(evt.Info("application"), Dictionary(Of String, Object))
 
-                Dim never As String = appmsg("message").ToString
-                rejbx.Append(never)
+                Dim rejectMsg As String = appmsg("message").ToString
+                rejbx.Append(rejectMsg)
 
             End If
-            Dim rejarr(0) As Object
-            rejarr(0) = rejbx.ToString
             RaiseEvent remoteConnStatus("Connection Rejected. " & rejbx.ToString)
         End If
         logmsg = statlevel & ", Code: " & statcode & ", Desc: " & statdesc & ", Path: " & attemptURL
@@ -434,7 +429,7 @@ Public Class RemoteFMS
 
     Private Sub ncTickHandler(ByVal state As Object)
 
-        Dim msg As String, objx(0) As Object
+        Dim msg As String
 
         If bConnected Or ncCount > 32 Or bconnProc Then
             Exit Sub
@@ -477,7 +472,7 @@ Public Class RemoteFMS
     End Sub
 
     Private Sub doConnect()
-        Dim connstr As String, msg As String, objx(0) As Object
+        Dim connstr As String, msg As String
 
         myPerms = New PermissionsObj
 
