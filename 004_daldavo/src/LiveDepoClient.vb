@@ -155,23 +155,22 @@ Public Class LiveDepoClient
         Dim ctr As Integer = 0
         Dim scg As String
         Dim scn As String
-        Dim arr As New List(Of String)
 
 
         guests.Clear()
         While ctr < userObj.Length
             ' Each entry must carry chatGroupID, chatGroupName, label and data keys, or Item
             ' throws before any later entry is read.
-            scg = CType(userObj(ctr), Dictionary(Of String, Object)).Item("chatGroupID").ToString
-            scn = CType(userObj(ctr), Dictionary(Of String, Object)).Item("chatGroupName").ToString
+            scg = userObj(ctr).Item("chatGroupID").ToString
+            scn = userObj(ctr).Item("chatGroupName").ToString
             ' The first name seen for a group ID is kept and later names for it are ignored.
             If Not groupList.ContainsKey(scg) Then
                 groupList.Add(scg, scn)
             End If
             ' Throws if the group ID text is not a whole number.
             ulent.chatGroupID = Convert.ToInt32(scg)
-            ulent.label = CType(userObj(ctr), Dictionary(Of String, Object)).Item("label").ToString
-            ulent.data = CType(userObj(ctr), Dictionary(Of String, Object)).Item("data").ToString
+            ulent.label = userObj(ctr).Item("label").ToString
+            ulent.data = userObj(ctr).Item("data").ToString
             ' The local client is left out of guests, so the reported count covers only remote
             ' users. This relies on myClientID having been set by receiveInitMeetVars.
             If Not ulent.data = Me.myClientID Then
@@ -185,11 +184,8 @@ Public Class LiveDepoClient
                     RaiseEvent userConnected(ulent.data)
                 End If
             End If
-            arr.Add(ulent.label)
             ctr += 1
         End While
-
-        Dim carr() As String = arr.ToArray
     End Sub
     Public Sub playFMGStream(ByVal stream As String)
     End Sub
