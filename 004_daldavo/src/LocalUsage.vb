@@ -121,11 +121,9 @@ Public Class LocalUsage
     ''' is always False.
     ''' </summary>
     Public Function storeClientXml(ByVal cid As String, ByVal xml As String) As Boolean
-        Dim bResp As Boolean = False
-
         If pvpairs.ContainsKey(cid) Then pvpairs.Remove(cid)
         pvpairs.Add(cid, xml)
-        Return bResp
+        Return False
     End Function
 
     Public Function dumpXML() As String
@@ -134,7 +132,7 @@ Public Class LocalUsage
         Dim la As String = lcid
         Dim larr As String()
         Dim ndx As Integer
-        Dim oneStuff As DictionaryEntry
+        Dim clientEntry As DictionaryEntry
         Dim ver As String
 
         [partial] = "<SessionID>" + usetime + "</SessionID>" + ControlChars.CrLf
@@ -177,8 +175,8 @@ Public Class LocalUsage
         sL.Append("<Clients>" + ControlChars.CrLf)
 
         ' Hashtable order is not defined, so client entries come out in no fixed order.
-        For Each oneStuff In pvpairs
-            [partial] = oneStuff.Value
+        For Each clientEntry In pvpairs
+            [partial] = clientEntry.Value
             sL.Append([partial])
         Next
         sL.Append("</Clients>" + ControlChars.CrLf)
@@ -189,7 +187,6 @@ Public Class LocalUsage
 
     Private Function getNow() As String
         ' Includes the UTC offset so start and stop times can be compared across time zones.
-        Dim retStr As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss zzz")
-        Return retStr
+        Return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss zzz")
     End Function
 End Class
