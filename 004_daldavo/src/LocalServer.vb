@@ -400,7 +400,6 @@ Public Class LocalServer
     ''' </summary>
     Private Sub clientStatusHandler(ByVal sts As String)
         Dim emsg As String
-        Dim emid As Integer
         Dim posid = sts.IndexOf("lientId>")
         Dim posEnd As Integer
 
@@ -429,7 +428,6 @@ Public Class LocalServer
     ''' or an error status when none are found.
     ''' </summary>
     Public Sub buildIPList()
-        Dim ipAddressTmp As String
         Dim hostName As String = Dns.GetHostName()
         Dim hostInfo As IPHostEntry = Dns.GetHostEntry(hostName)
         Dim hostAddr As IPAddress() = hostInfo.AddressList
