@@ -276,15 +276,15 @@ Partial Public Class MainForm
 	''' tree nodes; their ports are only added to rsvdPorts.
 	''' </summary>
 	Private Function BuildTree() As Boolean
-		Dim intReturn As Object
+		Dim bundleNames As Object
 		treeView1.Nodes.Clear()
 		bundleOut.Clear()
-		intReturn = 0
-		If GetBundlesNames(intReturn) Then
-			If IsArray(intReturn) Then
+		bundleNames = 0
+		If GetBundlesNames(bundleNames) Then
+			If IsArray(bundleNames) Then
 				dim myPosition As Integer 
 				dim sBundles() as String
-				sBundles = CType(intReturn, String())
+				sBundles = CType(bundleNames, String())
 				Dim i as Integer = 0
 				' Array.IndexOf uses String.Equals, so Option Compare Text does not apply and the
 				' name must match exactly in case.
