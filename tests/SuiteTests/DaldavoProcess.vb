@@ -23,7 +23,7 @@ Public Class DaldavoProcess
     ''' modem-line preload library.</param>
     Public Sub New(Optional env As IDictionary(Of String, String) = Nothing, Optional prepare As Action(Of String) = Nothing,
                    Optional netns As String = Nothing, Optional serial As Boolean = False)
-        Folder = CopyOfBuild("004_daldavo")
+        Folder = CopyOfBuild("daldavo")
         If prepare IsNot Nothing Then prepare(Folder)
         Dim fullEnv As New Dictionary(Of String, String) From {{"SERIAL_SPLITTER_STATE", Path.Combine(Folder, "splitter.txt")}}
         If serial Then

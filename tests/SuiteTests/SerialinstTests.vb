@@ -7,7 +7,7 @@ Public Class SerialinstTests
     Private ReadOnly statePath As String = Path.GetTempFileName()
 
     Private Function Run(mode As String) As String
-        Dim exe As String = Path.Combine(BuiltDir("001_serialinst"), "serialinst.exe")
+        Dim exe As String = Path.Combine(BuiltDir("serialinst"), "serialinst.exe")
         Return RunMono(exe, mode, New Dictionary(Of String, String) From {{"SERIAL_SPLITTER_STATE", statePath}})
     End Function
 

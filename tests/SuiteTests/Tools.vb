@@ -13,7 +13,7 @@ Public Module Tools
         End Get
     End Property
 
-    ''' <summary>The build output folder of one part, e.g. "001_serialinst".</summary>
+    ''' <summary>The build output folder of one part, e.g. "serialinst".</summary>
     Public Function BuiltDir(part As String) As String
         Return Path.Combine(RepoRoot, part, "src", "bin", "Debug")
     End Function
